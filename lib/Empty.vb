@@ -1,0 +1,2 @@
+Namespace ToolsFun
+End Namespace
