@@ -1,2 +1,0 @@
-Namespace ToolsFun
-End Namespace
