@@ -8,13 +8,11 @@ CREATE TABLE actMain (acmYear SMALLINT NOT NULL, acmNo INT NOT NULL,
   acmBgtUnitNo TEXT, acmWorkUnitNo TEXT, acmWorkUserNo TEXT, acmMarkDate DATETIME, acmMemo TEXT, acmFinalKind TEXT,
   acmPassFlag TEXT, acmKidNum TEXT, acmPayName TEXT, acmProdCaseSDate DATETIME, acmProdCaseEDate DATETIME, PRIMARY KEY (acmYear, acmNo));
 CREATE TABLE actMain1 (acmYear SMALLINT NOT NULL, acmNo INT NOT NULL, acmNo1 INT NOT NULL,
-  acmWordNum TEXT, acmTopWordNum TEXT, acmSourWordNum TEXT, acmBgtKind TEXT, acmBgtYear INT, acmBgtAcmNo INT,
   acmBgtUnitNo TEXT, acmWorkUnitNo TEXT, acmWorkUserNo TEXT, acmMarkDate DATETIME, acmMemo TEXT, acmFinalKind TEXT,
-  acmPassFlag TEXT, acmKidNum TEXT, acmPayName TEXT, acmProdCaseSDate DATETIME, acmProdCaseEDate DATETIME, PRIMARY KEY (acmYear, acmNo, acmNo1));
+  acmPassFlag TEXT, acmPayName TEXT, acmProdCaseSDate DATETIME, acmProdCaseEDate DATETIME, PRIMARY KEY (acmYear, acmNo, acmNo1));
 CREATE TABLE actMain2 (acmYear SMALLINT NOT NULL, acmNo INT NOT NULL, acmNo1 INT NOT NULL, acmNo2 INT NOT NULL,
-  acmWordNum TEXT, acmTopWordNum TEXT, acmSourWordNum TEXT, acmBgtKind TEXT, acmBgtYear INT, acmBgtAcmNo INT,
   acmBgtUnitNo TEXT, acmWorkUnitNo TEXT, acmWorkUserNo TEXT, acmMarkDate DATETIME, acmMemo TEXT, acmFinalKind TEXT,
-  acmPassFlag TEXT, acmKidNum TEXT, acmPayName TEXT, acmProdCaseSDate DATETIME, acmProdCaseEDate DATETIME, PRIMARY KEY (acmYear, acmNo, acmNo1, acmNo2));
+  acmPassFlag TEXT, acmPayName TEXT, acmProdCaseSDate DATETIME, acmProdCaseEDate DATETIME, PRIMARY KEY (acmYear, acmNo, acmNo1, acmNo2));
 CREATE TABLE actMainProd (acmYear SMALLINT NOT NULL, acmNo INT NOT NULL, acmNo1 INT NOT NULL DEFAULT 0,
   acmProdCaseSDate DATETIME, acmProdCaseEDate DATETIME);
 CREATE TABLE actVisa (acmYear SMALLINT NOT NULL, acmNo INT NOT NULL, acvNo INT NOT NULL,
