@@ -17,8 +17,8 @@ Partial Public Class FrmCarryFun
         Dim A, result As Integer
         Dim strResult, strOutlayCodes As String
         ' These values live outside the loop. A row whose label is missing keeps the value read
-        ' for an earlier row. intActNoOri is set only on the split path, so other rows pass the
-        ' last value it received.
+        ' for an earlier row. intActNoOri is the top document's number on the split path and the
+        ' row's own number otherwise.
         Dim intActYear, intActNo, intActNoPrv, intAcvNo, intAcvNo1, intAcmNo, intAcmNo1, intAcmNo2, intAcvNo2, intAcpPayYear, intAcpPayNo, intAcvSubNo, intActNoOri As Integer
         Dim strBgtDepCode, strBgtDepCodeScope, strPlanCode, strOutlayCode, strOutlayYear, strBgtSourceCode, strAccKind, strBizCode As String
         Dim intReportPayNo, intReportPayNo1 As Integer
@@ -268,6 +268,7 @@ Partial Public Class FrmCarryFun
                                                     End If
                                                 Else
                                                     '不是分割轉帳件
+                                                    intActNoOri = intActNo
                                                 End If
                                             End If
                                             If blnExistFlag = False Then
