@@ -163,7 +163,7 @@ Partial Public Class FrmCarryFun
                         intAcpReservedMoney = Val(Replace(CType(MyWebTools.ObjCtrlTool.GetCtrlVal(DataGrid1.Items(A), "TBdgReserveMoney"), String), ",", ""))
                         intPayableMoney = Val(Replace(CType(MyWebTools.ObjCtrlTool.GetCtrlVal(DataGrid1.Items(A), "TBdgPayableMoney"), String), ",", ""))
                         intActReservedBalanceMoney = Val(Replace(CType(MyWebTools.ObjCtrlTool.GetCtrlVal(DataGrid1.Items(A), "LBdgTotalMoneyUnPaid"), String), ",", ""))
-                        intAcpPayMoney = intActReservedBalanceMoney - intAcpReservedMoney - intPayableMoney
+                        intAcpPayMoney = intActReservedBalanceMoney - intAcpReservedMoney - intAcmMoney
 
                         strSameWordNum = CType(MyWebTools.ObjCtrlTool.GetCtrlVal(DataGrid1.Items(A), "LBdgAcmWordNum"), String)
 
