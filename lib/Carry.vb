@@ -4,41 +4,21 @@ Imports System.Globalization
 
 ''' <summary>Runs the carry-over members' SQL on the caller's connection and transaction, or on its own.</summary>
 Friend Module CarryDb
-    Private Function NewCommand(ByVal parSql As String, ByVal parSqlCn As SqlConnection, ByVal parSqlTrans As SqlTransaction, ByVal parNameValues() As Object) As SqlCommand
-        Dim cm As New SqlCommand(parSql, parSqlCn, parSqlTrans)
+    Private Function Params(ByVal parNameValues() As Object) As MyDBTools.DBBaseTool.ParameterCollection
+        Dim p As New MyDBTools.DBBaseTool.ParameterCollection
         For i = 0 To parNameValues.Length - 1 Step 2
             Dim v = parNameValues(i + 1)
-            cm.Parameters.AddWithValue(CStr(parNameValues(i)), If(v Is Nothing, DBNull.Value, v))
+            p.Add(New SqlParameter(CStr(parNameValues(i)), If(v Is Nothing, DBNull.Value, v)))
         Next
-        Return cm
+        Return p
     End Function
 
     Friend Function Exec(ByVal parSql As String, ByVal parSqlCn As SqlConnection, ByVal parSqlTrans As SqlTransaction, ByVal ParamArray parNameValues() As Object) As Integer
-        Dim own = parSqlCn Is Nothing
-        If own Then parSqlCn = MyDBTools.DBSQLTool.NewCn() : parSqlCn.Open()
-        Try
-            Using cm = NewCommand(parSql, parSqlCn, parSqlTrans, parNameValues)
-                Return cm.ExecuteNonQuery()
-            End Using
-        Finally
-            If own Then parSqlCn.Dispose()
-        End Try
+        Return MyDBTools.DBSQLTool.GetDBExec(parSql, Params(parNameValues), parSqlCn, parSqlTrans)
     End Function
 
     Friend Function Table(ByVal parSql As String, ByVal parSqlCn As SqlConnection, ByVal parSqlTrans As SqlTransaction, ByVal ParamArray parNameValues() As Object) As DataTable
-        Dim own = parSqlCn Is Nothing
-        If own Then parSqlCn = MyDBTools.DBSQLTool.NewCn()
-        Try
-            Using cm = NewCommand(parSql, parSqlCn, parSqlTrans, parNameValues)
-                Dim dt As New DataTable
-                Using da As New SqlDataAdapter(cm)
-                    da.Fill(dt)
-                End Using
-                Return dt
-            End Using
-        Finally
-            If own Then parSqlCn.Dispose()
-        End Try
+        Return MyDBTools.DBSQLTool.GetDBTable(parSql, Params(parNameValues), parSqlCn, parSqlTrans)
     End Function
 
     Friend Function IntVal(ByVal parSql As String, ByVal parSqlCn As SqlConnection, ByVal parSqlTrans As SqlTransaction, ByVal ParamArray parNameValues() As Object) As Integer

@@ -15,12 +15,16 @@ Public Module Site
             For i = 0 To nameValues.Length - 1 Step 2
                 cm.Parameters.AddWithValue(CStr(nameValues(i)), nameValues(i + 1))
             Next
-            Dim dt As New DataTable
-            Using da As New SqlDataAdapter(cm)
-                da.Fill(dt)
-            End Using
-            Return dt
+            Return Fill(cm)
         End Using
+    End Function
+
+    Public Function Fill(cm As SqlCommand) As DataTable
+        Dim dt As New DataTable
+        Using da As New SqlDataAdapter(cm)
+            da.Fill(dt)
+        End Using
+        Return dt
     End Function
 End Module
 

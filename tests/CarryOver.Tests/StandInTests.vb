@@ -17,16 +17,10 @@ Public Class StandInTests
         End Using
     End Function
 
-    Private Shared Function Table(cn As SqlConnection, text As String, ParamArray nameValues() As Object) As DataTable
+    Private Shared Function Table(cn As SqlConnection, text As String, ParamArray parameters() As SqlParameter) As DataTable
         Using cm As New SqlCommand(text, cn)
-            For i = 0 To nameValues.Length - 1 Step 2
-                cm.Parameters.Add(DirectCast(nameValues(i + 1), SqlParameter))
-            Next
-            Dim dt As New DataTable
-            Using da As New SqlDataAdapter(cm)
-                da.Fill(dt)
-            End Using
-            Return dt
+            cm.Parameters.AddRange(parameters)
+            Return Fill(cm)
         End Using
     End Function
 
@@ -66,19 +60,11 @@ Public Class StandInTests
         Using cn = Open()
             Dim tr = cn.BeginTransaction()
             Exec(cn, "INSERT INTO codDepartName (dptCode, dptName) VALUES ('Z99', N'暫時')", tr)
-            Assert.Equal(1, Table(New SqlCommand("SELECT COUNT(*) FROM codDepartName WHERE dptCode='Z99'", cn, tr)).Rows(0)(0))
+            Assert.Equal(1, Fill(New SqlCommand("SELECT COUNT(*) FROM codDepartName WHERE dptCode='Z99'", cn, tr)).Rows(0)(0))
             tr.Rollback()
             Assert.Equal(0, CInt(Table(cn, "SELECT COUNT(*) FROM codDepartName WHERE dptCode='Z99'").Rows(0)(0)))
         End Using
     End Sub
-
-    Private Shared Function Table(cm As SqlCommand) As DataTable
-        Dim dt As New DataTable
-        Using da As New SqlDataAdapter(cm)
-            da.Fill(dt)
-        End Using
-        Return dt
-    End Function
 
     <Fact>
     Public Sub PooledConnectionComesBackWithoutTheTempTables()
@@ -116,7 +102,7 @@ Public Class StandInTests
     Public Sub ChineseVarCharParameterKeepsItsText()
         Using cn = Open()
             Dim p As New SqlParameter("@ParName", SqlDbType.VarChar) With {.Value = "總務處"}
-            Dim dt = Table(cn, "SELECT dptCode FROM codDepartName WHERE dptName=@parname", "@ParName", p)
+            Dim dt = Table(cn, "SELECT dptCode FROM codDepartName WHERE dptName=@parname", p)
             Assert.Equal("B01", CStr(dt.Rows(0)(0)))
         End Using
     End Sub
