@@ -1,4 +1,4 @@
-Imports MyDBTools.DBSQLTool
+﻿Imports MyDBTools.DBSQLTool
 Imports MyDBTools.DBBaseTool
 Imports MyDBTools.DBBaseTool.CodeNameColl
 Imports ToolsFun
@@ -232,14 +232,14 @@ Partial Public Class FrmCarryFun
                     If CType(.FindControl("CBdgSelect2"), CheckBox).Checked And CType(.FindControl("CBdgSelect2"), CheckBox).Enabled Then
                         strAcmWordNum = CType(.FindControl("LBdgAcmWordNum"), Label).Text
                         intAcmYear = CInt(CType(.FindControl("LBdgAcmYear"), Label).Text)
-                        ' The label's ToolTip carries the voucher number; CInt throws if it is
-                        ' blank.
+                        ' The label's ToolTip carries last year's voucher number (acmBgtAcmNo),
+                        ' the key the reason was saved under; CInt throws if it is blank.
                         intAcmNo1 = CInt(CType(.FindControl("LBdgAcmWordNum"), Label).ToolTip)
                         intRtn = BudgetDT.DelActNoData(strAcmWordNum, Val(intAcmYear), -1, True, Nothing)
                         If intRtn < 0 Then
                             strDoMsg = strDoMsg & CStr(intRtn) & vbCrLf
                         End If
-                        DeleteCarryOverReason(strAcmWordNum, Val(intAcmYear), Val(intAcmNo1), 0)
+                        DeleteCarryOverReason(strAcmWordNum, Val(intAcmYear) - 1, Val(intAcmNo1), 0)
                     End If
                 End With
             Next
@@ -335,6 +335,26 @@ Partial Public Class FrmCarryFun
     End Function
 
     Protected Sub BtnDelReserve_Click(sender As Object, e As EventArgs) Handles BtnDelReserve.Click
+        Dim command As SqlCommand
+        Dim trans As SqlTransaction
+        Dim con As SqlConnection
+        CheckConnection(command, trans, con)
+        Try
+            For Each objItem As DataGridItem In DataGrid2.Items
+                Dim objCB As CheckBox = CType(objItem.FindControl("CBdgSelect2"), CheckBox)
+                If objCB.Checked And objCB.Enabled Then
+                    DeleteCarryOverAcpPayKindData(CInt(CType(objItem.FindControl("LBdgAcmYear"), Label).Text), CInt(CType(objItem.FindControl("LBdgAcmNo"), Label).Text), command, trans, con)
+                End If
+            Next
+            trans.Commit()
+        Catch ex As Exception
+            trans.Rollback()
+            Throw ex
+        Finally
+            con.Close()
+        End Try
+        LoadDataSet()
+        LoadDataSetNextYear()
     End Sub
 
 End Class

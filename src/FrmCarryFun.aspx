@@ -105,9 +105,10 @@
                     </asp:TemplateColumn>
                     <asp:TemplateColumn HeaderText="動支編號">
                         <ItemTemplate>
-                            <asp:Label ID="LBdgAcmWordNum" runat="server" Text='<%# Eval("acmWordNum") %>' ToolTip='<%# Eval("acmNo") %>' />
+                            <asp:Label ID="LBdgAcmWordNum" runat="server" Text='<%# Eval("acmWordNum") %>' ToolTip='<%# Eval("acmBgtAcmNo") %>' />
                             <span class="hid">
                                 <asp:Label ID="LBdgAcmYear" runat="server" Text='<%# Eval("acmYear") %>' />
+                                <asp:Label ID="LBdgAcmNo" runat="server" Text='<%# Eval("acmNo") %>' />
                                 <asp:Label ID="LBdgPayCnt" runat="server" Text='<%# Eval("PayCnt") %>' />
                             </span>
                         </ItemTemplate>

@@ -511,6 +511,14 @@ Public Class TdsReader
                 If bytes Is Nothing Then Return DBNull.Value
                 If t = &HE7 OrElse t = &HEF Then Return Encoding.Unicode.GetString(bytes)
                 Return CodePage(coll).GetString(bytes)
+            Case &H23, &H63, &H22 ' TEXT, NTEXT, IMAGE: long max length, collation (not IMAGE), long length
+                I32()
+                Dim coll = If(t = &H22, Nothing, Take(5))
+                Dim n = I32()
+                If n = -1 Then Return DBNull.Value
+                Dim bytes = Take(n)
+                If t = &H63 Then Return Encoding.Unicode.GetString(bytes)
+                Return If(t = &H23, CObj(CodePage(coll).GetString(bytes)), bytes)
             Case &HA5, &HAD ' VARBINARY, BINARY
                 Dim max = U16()
                 If max = &HFFFF Then Return If(Plp(), CObj(DBNull.Value))
