@@ -2,10 +2,11 @@
 Imports System.Data
 Imports Xunit
 
+<Collection("documents")>
 Public Class CarryFunTests
 
     ' T901 open, T902 with a 20,000 payment, T903 split in two documents (T903 and T903-1 under top T903).
-    Private Shared Sub PutDocuments()
+    Friend Shared Sub PutDocuments()
         Sql("DELETE FROM actMain WHERE acmYear IN (113,114); DELETE FROM actVisa WHERE acmYear IN (113,114); DELETE FROM actPayVisa WHERE acmYear=113; DELETE FROM actPay WHERE acmYear=113; DELETE FROM actExtraDtl WHERE acmYear=113")
         Sql("INSERT INTO actMain (acmYear, acmNo, acmWordNum, acmTopWordNum, acmBgtUnitNo, acmWorkUnitNo, acmMarkDate, acmMemo, acmFinalKind, acmPassFlag) VALUES " &
             " (113, 901, 'T901', NULL, 'A01', 'A01', '2024-03-01 00:00:00', N'電腦採購', '0', '1'), (113, 902, 'T902', NULL, 'A01', 'B01', '2024-04-01 00:00:00', N'委託研究', '0', '1')," &

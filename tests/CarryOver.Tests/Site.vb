@@ -79,6 +79,16 @@ Public Class Browser
         Return Regex.Match(Html, "id=""" & id & """>([^<]*)<").Groups(1).Value
     End Function
 
+    ''' <summary>The cell texts of the first row of a grid that shows the given text in a cell.</summary>
+    Public Function Row(gridId As String, cellText As String) As List(Of String)
+        Dim grid = Html.Substring(Html.IndexOf("id=""" & gridId & """"))
+        For Each tr As Match In Regex.Matches(grid.Substring(0, grid.IndexOf("</table>")), "<tr>(.*?)</tr>", RegexOptions.Singleline)
+            Dim cells = Regex.Matches(tr.Groups(1).Value, "<td[^>]*>(.*?)</td>", RegexOptions.Singleline).Cast(Of Match).Select(Function(c) Regex.Replace(c.Groups(1).Value, "<[^>]+>", "").Trim()).ToList()
+            If cells.Contains(cellText) Then Return cells
+        Next
+        Return Nothing
+    End Function
+
     Public Function Options(selectId As String) As List(Of String)
         Dim m = Regex.Match(Html, "<select name=""" & selectId & """[^>]*>(.*?)</select>", RegexOptions.Singleline)
         Return Regex.Matches(m.Groups(1).Value, "<option[^>]*value=""([^""]*)""").Cast(Of Match).Select(Function(x) x.Groups(1).Value).ToList()
