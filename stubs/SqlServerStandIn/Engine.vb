@@ -82,6 +82,11 @@ Public Class Engine
             Exec("ROLLBACK")
             InTransaction = False
         End If
+        DropTempTablesExcept(New List(Of String))
+        Vars.Clear()
+    End Sub
+
+    Private Function TempTables() As List(Of String)
         Dim names As New List(Of String)
         Using c = Conn.CreateCommand()
             c.CommandText = "SELECT name FROM sqlite_temp_master WHERE type='table'"
@@ -89,10 +94,13 @@ Public Class Engine
                 While r.Read() : names.Add(r.GetString(0)) : End While
             End Using
         End Using
-        For Each n In names
+        Return names
+    End Function
+
+    Private Sub DropTempTablesExcept(kept As List(Of String))
+        For Each n In TempTables().Except(kept)
             Exec("DROP TABLE temp." & TParser.Q(n))
         Next
-        Vars.Clear()
     End Sub
 
     Public Sub BeginTran()
@@ -105,9 +113,11 @@ Public Class Engine
     End Sub
 
     ' Runs a batch. The list holds a ResultSet for each query, a Long row count for each other
-    ' statement, and the exception that stopped the batch, if one did.
+    ' statement, and the exception that stopped the batch, if one did. A parameterised batch runs
+    ' as sp_executesql does: the #temp tables it creates are dropped when it ends.
     Public Function Execute(sql As String, params As Dictionary(Of String, Object)) As List(Of Object)
         Dim results As New List(Of Object)
+        Dim before = If(params Is Nothing, Nothing, TempTables())
         Vars.Clear()
         Try
             Dim stmts = New TParser(sql).ParseBatch()
@@ -116,6 +126,8 @@ Public Class Engine
             Next
         Catch ex As Exception
             results.Add(ex)
+        Finally
+            If before IsNot Nothing Then DropTempTablesExcept(before)
         End Try
         Return results
     End Function

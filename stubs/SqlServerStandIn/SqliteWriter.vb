@@ -9,6 +9,7 @@ Public Class SqliteWriter
     ' the group-by expressions a ROLLUP level has rolled up (they read as NULL there)
     Private RolledUp As List(Of Expr)
     Private InAggregate As Boolean
+    Private InSubquery As Boolean
 
     Private Shared ReadOnly Aggregates As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {"SUM", "COUNT", "MAX", "MIN", "AVG"}
 
@@ -67,11 +68,14 @@ Public Class SqliteWriter
         Return String.Join(", ", parts)
     End Function
 
-    Private Function Tail(c As SelectCore, groupBy As List(Of Expr)) As String
+    ' A ROLLUP level passes the expressions it rolls up: they read as NULL in its HAVING, not in
+    ' its FROM, WHERE and GROUP BY.
+    Private Function Tail(c As SelectCore, groupBy As List(Of Expr), Optional levelRolledUp As List(Of Expr) = Nothing) As String
         Dim sb As New StringBuilder
         If c.From.Count > 0 Then sb.Append(" FROM " & FromList(c.From))
         If c.Where IsNot Nothing Then sb.Append(" WHERE " & Ex(c.Where))
         If groupBy.Count > 0 Then sb.Append(" GROUP BY " & String.Join(", ", groupBy.Select(Function(g) Ex(g))))
+        If levelRolledUp IsNot Nothing Then RolledUp = levelRolledUp
         If c.Having IsNot Nothing Then sb.Append(" HAVING " & Ex(c.Having))
         Return sb.ToString()
     End Function
@@ -98,23 +102,40 @@ Public Class SqliteWriter
                 cols.Add(Ex(c.Items(i).E) & " AS " & Q(If(names(i) = "", "c" & i, names(i))))
             Next
             For i = 0 To c.OrderBy.Count - 1
-                cols.Add(Ex(c.OrderBy(i).E) & " AS " & Q("__o" & i))
+                If OutputName(c.OrderBy(i).E, names) Is Nothing Then cols.Add(Ex(c.OrderBy(i).E) & " AS " & Q("__o" & i))
             Next
             sb.Append(String.Join(", ", cols))
-            sb.Append(Tail(c, c.GroupBy.Take(k - level).ToList()))
+            Dim rolled = RolledUp
+            RolledUp = Nothing
+            sb.Append(Tail(c, c.GroupBy.Take(k - level).ToList(), rolled))
             parts.Add(sb.ToString())
         Next
         RolledUp = Nothing
         Dim outCols = String.Join(", ", names.Select(Function(n, i) Q(If(n = "", "c" & i, n))))
         Dim sql = "SELECT " & outCols & " FROM (" & String.Join(" UNION ALL ", parts) & ")"
         If c.OrderBy.Count > 0 Then
-            sql &= " ORDER BY " & String.Join(", ", c.OrderBy.Select(Function(o, i) Q("__o" & i) & If(o.Desc, " DESC", "")))
+            sql &= " ORDER BY " & String.Join(", ", c.OrderBy.Select(Function(o, i) Q(If(OutputName(o.E, names), "__o" & i)) & If(o.Desc, " DESC", "")))
         End If
         Return sql
     End Function
 
+    ' An ORDER BY term that is a bare name of a select-list column sorts by that column.
+    Private Shared Function OutputName(e As Expr, names As List(Of String)) As String
+        Dim col = TryCast(e, ColExpr)
+        If col Is Nothing OrElse col.Parts.Count > 1 Then Return Nothing
+        Return names.FirstOrDefault(Function(n) String.Equals(n, col.Name, StringComparison.OrdinalIgnoreCase))
+    End Function
+
     Private Function SameExpr(a As Expr, b As Expr) As Boolean
         Dim ca = TryCast(a, ColExpr), cb = TryCast(b, ColExpr)
+        If ca Is Nothing AndAlso cb Is Nothing Then
+            ' other expressions are the same when they are written the same
+            Dim level = RolledUp
+            RolledUp = Nothing
+            Dim same = String.Equals(Ex(a), Ex(b), StringComparison.OrdinalIgnoreCase)
+            RolledUp = level
+            Return same
+        End If
         If ca Is Nothing OrElse cb Is Nothing Then Return False
         If Not String.Equals(ca.Name, cb.Name, StringComparison.OrdinalIgnoreCase) Then Return False
         If ca.Parts.Count > 1 AndAlso cb.Parts.Count > 1 Then
@@ -125,7 +146,13 @@ Public Class SqliteWriter
 
     Private Function IsRolledUp(e As Expr) As Boolean
         If RolledUp Is Nothing Then Return False
+        ' a subquery sees the outer rolled-up columns only where it names them with their table
+        If InSubquery Then Return Qualified(e) AndAlso RolledUp.Any(Function(g) Qualified(g) AndAlso SameExpr(g, e))
         Return RolledUp.Any(Function(g) SameExpr(g, e))
+    End Function
+
+    Private Shared Function Qualified(e As Expr) As Boolean
+        Return TypeOf e Is ColExpr AndAlso DirectCast(e, ColExpr).Parts.Count > 1
     End Function
 
     Public Function FromList(list As List(Of TableRef)) As String
@@ -188,10 +215,10 @@ Public Class SqliteWriter
                 Return Ex(i.E) & If(i.Negate, " NOT", "") & " IN (" & inner & ")"
             Case TypeOf e Is SubExpr
                 Dim s = DirectCast(e, SubExpr)
-                Dim saved = RolledUp
-                RolledUp = Nothing
+                Dim wasSub = InSubquery
+                InSubquery = True
                 Dim inner = Query(s.Q)
-                RolledUp = saved
+                InSubquery = wasSub
                 Return If(s.Exists, "EXISTS ", "") & "(" & inner & ")"
             Case TypeOf e Is CaseExpr
                 Dim c = DirectCast(e, CaseExpr)

@@ -18,7 +18,7 @@ Public Class CarryFunTests
         Sql("INSERT INTO actPayVisa (acmYear, acmNo, acpPayYear, acpPayNo, acvNo, acmNo1, acvNo1, acmNo2, acvNo2, acvSubNo, acvPrePayFlag, acvMoney) VALUES (113, 902, 113, 1, 1, 0, 0, 0, 0, 1, '0', 20000)")
     End Sub
 
-    Private Shared Function Listed(menuId As Integer) As Browser
+    Friend Shared Function Listed(menuId As Integer) As Browser
         PutDocuments()
         Dim b As New Browser
         b.Open("FrmCarryFun.aspx?MenuID=" & menuId)
@@ -28,7 +28,7 @@ Public Class CarryFunTests
 
     ' The fields of DataGrid1's row n (1 = first) as a user fills them; a row that follows its
     ' group's first row (tick False) shows no tick and no reason box.
-    Private Shared Function Row(n As Integer, reserve As String, payable As String, release As String, Optional reason As String = "", Optional tick As Boolean = True) As String()
+    Friend Shared Function Row(n As Integer, reserve As String, payable As String, release As String, Optional reason As String = "", Optional tick As Boolean = True) As String()
         Dim p = "DataGrid1$ctl0" & n & "$"
         Dim fields = {p & "TBdgReserveMoney", reserve, p & "TBdgPayableMoney", payable, p & "TBdgAdjustMoney", release}
         Return If(tick, fields.Concat({p & "CBdgSelect", "on", p & "TBReason", reason}).ToArray(), fields)
