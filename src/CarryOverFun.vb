@@ -82,8 +82,13 @@ Public Class CarryOverFun
 
   Public Function GetReserveSql() As String
     Dim SBSql As New System.Text.StringBuilder
-
-
+    With SBSql
+      .Append(" Select DS.* " & vbCrLf)
+      .Append(" From ( " & vbCrLf)
+      .Append(GetBaseSql())
+      .Append("      ) DS " & vbCrLf)
+    End With
+    Return SBSql.ToString
   End Function
   Public Function GetBaseSql() As String
     ' 組 SQL 碼
@@ -221,6 +226,7 @@ Public Class CarryOverFun
       .Append("       On V2.acmYear = IsNull(V1.acmYear, V.acmYear)   " & vbCrLf)
       .Append("           And V2.acmNo = IsNull(V1.acmNo, V.acmNo) And V2.acvNo=IsNull(V1.acvNo, V.acvNo) " & vbCrLf)
       .Append("           And V2.acmNo1 = IsNull(V1.acmNo1, 0) AND V2.acvNo1 = IsNull(V1.acvNo1, 0) " & vbCrLf)
+      .Append("   LEFT OUTER JOIN codDepartName D ON ISNULL(M1.acmWorkUnitNo, M.acmWorkUnitNo) = D.dptCode " & vbCrLf)
       ' 1=1 lets every optional filter below begin with And.
       .Append("   Where 1=1 " & vbCrLf)
       .Append("       And ISNULL(ISNULL(M2.acmYear, M1.acmYear), M.acmYear)=@parAcmYear " & vbCrLf)
@@ -370,15 +376,20 @@ Public Class CarryOverFun
 
       ' A null prepay flag becomes '' and is excluded, so only lines explicitly flagged '1' are
       ' returned.
-      .Append(" From (actPay P Join actPayVisa On P.acmYear=@parAcmYear And IsNull(PV.acvPrePayFlag,'')='1' And P.acmYear=P.acmYear And P.acmNo=IsNull(PV.acmNoPrv, PV.acmNo) And P.acpPayYear=PV.acpPayYear And P.acpPayNo=PV.acpPayNo ) " & vbCrLf)
+      .Append(" From (actPay P Join actPayVisa PV On P.acmYear=@parAcmYear And IsNull(PV.acvPrePayFlag,'')='1' And P.acmYear=P.acmYear And P.acmNo=IsNull(PV.acmNoPrv, PV.acmNo) And P.acpPayYear=PV.acpPayYear And P.acpPayNo=PV.acpPayNo ) " & vbCrLf)
       ' This is a left join, so a pay row without a matching actMain row is still returned, with
       ' its M columns null.
       .Append("       Left Join actMain M On M.acmYear=P.acmYear And M.acmNo=P.acmNo" & vbCrLf)
-      .Append("       Left Join actMain1 M1 On M1.acmYear=PV.acmYear And M1.acmNo=IsNull(P.acmNoPrv, PV.acmNo) And M.acmNo1=PV.acmNo1 " & vbCrLf)
+      .Append("       Left Join actMain1 M1 On M1.acmYear=PV.acmYear And M1.acmNo=IsNull(PV.acmNoPrv, PV.acmNo) And M1.acmNo1=PV.acmNo1 " & vbCrLf)
+      .Append("       Left Join actMain2 M2 On M2.acmYear=PV.acmYear And M2.acmNo=IsNull(PV.acmNoPrv, PV.acmNo) And M2.acmNo1=PV.acmNo1 And M2.acmNo2=PV.acmNo2 " & vbCrLf)
+      .Append("       Left Join actVisa V On V.acmYear=PV.acmYear And V.acmNo=IsNull(PV.acmNoPrv, PV.acmNo) And V.acvNo=PV.acvNo " & vbCrLf)
+      .Append("       Left Join actVisa1 V1 On V1.acmYear=M1.acmYear And V1.acmNo=M1.acmNo And V1.acmNo1=M1.acmNo1 And V1.acvNo=PV.acvNo And V1.acvNo1=PV.acvNo1 " & vbCrLf)
+      .Append("       Left Join actVisa2 V2 On V2.acmYear=M2.acmYear And V2.acmNo=M2.acmNo And V2.acmNo1=M2.acmNo1 And V2.acmNo2=M2.acmNo2 And V2.acvNo=PV.acvNo And V2.acvNo1=PV.acvNo1 And V2.acvNo2=PV.acvNo2 " & vbCrLf)
+      .Append("       LEFT OUTER JOIN codDepartName D ON ISNULL(M1.acmWorkUnitNo, M.acmWorkUnitNo) = D.dptCode " & vbCrLf)
       .Append("   Where 1=1 " & vbCrLf)
       .Append("       And P.acmYear=@parAcmYear " & vbCrLf)
       ' A null pass flag counts as '0' and the row is dropped.
-      .Append("       And IsNull(P.acmPassFlag,'0')='1'  " & vbCrLf)
+      .Append("       And IsNull(P.acpPassFlag,'0')='1'  " & vbCrLf)
       If strPlanCode <> "" Then
         .Append("       And IsNull(PV.acvPlanCode,'') Like @parPlanCode " & vbCrLf)
       End If
@@ -424,10 +435,10 @@ Public Class CarryOverFun
     If strOulCodePN <> Nothing Then
       Param.Add(MyDBTools.DBSQLTool.GetSqlParameter("@parOulCodePN", strOulCodePN & "%", SqlDbType.VarChar))
     End If
-    ' A CodeVer of 0 or less leaves the parameter out. A bound value has to fit SmallInt, which
-    ' tops out at 32767.
+    ' CodeVer is the year the SQL reads as @parAcmYear. A CodeVer of 0 or less leaves the
+    ' parameter out. A bound value has to fit SmallInt, which tops out at 32767.
     If intCodeVer > 0 Then
-      Param.Add(MyDBTools.DBSQLTool.GetSqlParameter("@parCodeVer", intCodeVer, SqlDbType.SmallInt))
+      Param.Add(MyDBTools.DBSQLTool.GetSqlParameter("@parAcmYear", intCodeVer, SqlDbType.SmallInt))
     End If
     If strBgtDepCode <> Nothing Then
       Param.Add(MyDBTools.DBSQLTool.GetSqlParameter("@parBgtDepCode", strBgtDepCode, SqlDbType.VarChar))
@@ -442,13 +453,7 @@ Public Class CarryOverFun
       Param.Add(MyDBTools.DBSQLTool.GetSqlParameter("@parAcmWordNum", strAcmWordNum, SqlDbType.VarChar))
     End If
     ' 組 SQL 碼
-    Dim SBSql As New System.Text.StringBuilder
-    With SBSql
-      .Append(" Select " & vbCrLf)
-      .Append(" From ( " & vbCrLf)
-      .Append(GetBaseSql())
-      .Append("      ) DS " & vbCrLf)
-    End With
+    Return MyDBTools.DBSQLTool.GetDBTable(GetReserveSql(), Param)
   End Function
 #End Region
 
