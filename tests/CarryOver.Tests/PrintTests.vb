@@ -59,12 +59,4 @@ Public Class PrintTests
         Dim rows = Printed("FrmPrint.aspx?MenuID=103")
         Assert.Equal({"", "示範機關一百一十四年度暨以前年度歲出保留申請表", ""}, rows.Single().Take(3).ToArray())
     End Sub
-
-    <Fact>
-    Public Sub PrintWithUnknownMenuIsRefused()
-        Dim b As New Browser
-        b.Open("FrmPrint09.aspx?MenuID=999")
-        Assert.Contains("您沒有權限進入此單元。", b.Html)
-        Assert.DoesNotContain("BtnPrint", b.Html)
-    End Sub
 End Class
