@@ -1,4 +1,4 @@
-﻿Imports MyDBTools.DBSQLTool
+Imports MyDBTools.DBSQLTool
 Imports MyDBTools.DBBaseTool
 Imports MyDBTools.DBBaseTool.CodeNameColl
 Imports ToolsFun
