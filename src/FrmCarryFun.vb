@@ -300,6 +300,7 @@ Partial Public Class FrmCarryFun
                                                     , Optional ByVal parAcmWordNum As String = Nothing, Optional ByVal parCntTmpPayFlag As String = "1", Optional ByVal parAcmFinalKind As String = "0", Optional ByVal parMoneyLeftFlag As Boolean = True) As DataTable
 
         '2012/4/20
+        If parOulCode <> "" AndAlso parOulCode.IndexOf(":") > 0 Then parOulCode = parOulCode.Split(":")(1)
         Dim dbCn As SqlClient.SqlConnection = DBSQLTool.NewCn(Nothing)
         dbCn.Open()
         Dim sbSql As New Text.StringBuilder

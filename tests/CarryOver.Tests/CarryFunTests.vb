@@ -42,7 +42,7 @@ Public Class CarryFunTests
     End Function
 
     <Fact>
-    Public Sub ListShowsOpenLinesWithUnpaidBalanceFilteredByWordNumber()
+    Public Sub ListShowsOpenLinesWithUnpaidBalanceFilteredByWordNumberAndOutlay()
         Dim b = Listed(102)
         b.Submit("TBacmWordNum", "T902", "BtnList", "列出")
         Assert.Contains(">T902<", b.Html)
@@ -50,6 +50,10 @@ Public Class CarryFunTests
         Assert.Equal("50,000", b.Span("LBVisaTotal"))
         Assert.Equal("30,000", b.Span("LBVisaLeftTotal"))
         Assert.Contains("113/04/01", b.Html)
+        b.Submit("TBacmWordNum", "", "DDLOul", "113:03", "BtnList", "列出")
+        Assert.Contains(">T901<", b.Html)
+        Assert.DoesNotContain(">T902<", b.Html)
+        Assert.Equal("165,000", b.Span("LBVisaTotal"))
     End Sub
 
     <Fact>
