@@ -80,7 +80,7 @@ Namespace DB.LSBAct.DAT
 
     Public Class ReportFun
         ''' <summary>
-        ''' The text to put after FROM for the pay detail of parYear up to parEDate: visa lines not yet
+        ''' The text to put after FROM for the pay detail of the command's @parAcmYear up to @EDate: visa lines not yet
         ''' paid (acvMoney_Kind 1), and prepaid payment lines (acvMoney_Kind 11). acvMoney_resFlag 2
         ''' would mark an offset account; none is kept here.
         ''' </summary>
@@ -95,12 +95,12 @@ Namespace DB.LSBAct.DAT
                    "        WHERE PV.acmYear=V.acmYear AND PV.acmNo=V.acmNo AND PV.acvNo=V.acvNo AND IsNull(P.acpPayKind,'0')<>'2' " & payDateCond & "),0) AS acvMoney " &
                    "   , 1 AS acvMoney_Kind, 0 AS acvMoney_resFlag " &
                    "   FROM actMain M JOIN actVisa V ON M.acmYear=V.acmYear AND M.acmNo=V.acmNo " &
-                   "   WHERE M.acmYear=" & parYear & " AND IsNull(M.acmPassFlag,'')='1' " & dateCond &
+                   "   WHERE M.acmYear=@parAcmYear AND IsNull(M.acmPassFlag,'')='1' " & dateCond &
                    " UNION ALL " &
                    " SELECT PV.acmYear, PV.acmNo, IsNull(PV.acmNoPrv, PV.acmNo) AS acmNoPrv, IsNull(PV.acmNo1,0) AS acmNo1, PV.acvOutlayYear, PV.acvAccKind, PV.acvPlanCode, PV.acvOutlayCode " &
                    "   , PV.acvMemo, PV.acvPrePayFlag, PV.acvBgtKindSet, IsNull(PV.acvMoney,0) AS acvMoney, 11 AS acvMoney_Kind, 0 AS acvMoney_resFlag " &
                    "   FROM actPayVisa PV JOIN actPay P ON P.acmYear=PV.acmYear AND P.acmNo=IsNull(PV.acmNoPrv, PV.acmNo) AND P.acpPayYear=PV.acpPayYear AND P.acpPayNo=PV.acpPayNo " &
-                   "   WHERE PV.acmYear=" & parYear & " AND IsNull(PV.acvPrePayFlag,'0')='1' AND IsNull(P.acpPayKind,'0')<>'2' " & payDateCond & " ) "
+                   "   WHERE PV.acmYear=@parAcmYear AND IsNull(PV.acvPrePayFlag,'0')='1' AND IsNull(P.acpPayKind,'0')<>'2' " & payDateCond & " ) "
         End Function
     End Class
 End Namespace
