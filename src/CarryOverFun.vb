@@ -108,9 +108,9 @@ Public Class CarryOverFun
       .Append("       , IsNull(IsNull(V2.acvNo1, V1.acvNo1), 0) as acvNo1  " & vbCrLf)
       .Append("       , IsNull(V2.acvNo2,0) As acvNo2 " & vbCrLf)
       .Append("       , IsNull(IsNull(M.acmTopWordNum, M.acmSourWordNum), M.acmWordNum) As acmWordNum " & vbCrLf)
-      ' Both arguments are the same expression, so the result is M1's budget unit, else M1's work
-      ' unit. It is null when there is no level-1 row, because M is not consulted.
-      .Append("       , IsNull(IsNull(M1.acmBgtUnitNo, M1.acmWorkUnitNo), IsNull(M1.acmBgtUnitNo, M1.acmWorkUnitNo)) As AcmBgtUnitNo " & vbCrLf)
+      ' M1's budget unit, else M1's work unit; with no level-1 row, the base row's budget unit,
+      ' else its work unit.
+      .Append("       , IsNull(IsNull(M1.acmBgtUnitNo, M1.acmWorkUnitNo), IsNull(M.acmBgtUnitNo, M.acmWorkUnitNo)) As AcmBgtUnitNo " & vbCrLf)
       .Append("       , IsNull(M1.acmMarkDate, M.acmMarkDate) as acmMarkDate  " & vbCrLf)
       .Append("       , IsNull(M1.acmWorkUserNo, M.acmWorkUserNo) AS acmWorkUserNo " & vbCrLf)
       .Append("       , IsNull(IsNull(V2.acvBgtSourceCode,  V1.acvBgtSourceCode), V.acvBgtSourceCode) As acvBgtSourceCode" & vbCrLf)
@@ -286,7 +286,7 @@ Public Class CarryOverFun
       .Append("       , PV.acvNo1 as acvNo1  " & vbCrLf)
       .Append("       , PV.acvNo2 As acvNo2 " & vbCrLf)
       .Append("       , IsNull(IsNull(M.acmTopWordNum, M.acmSourWordNum), M.acmWordNum) As acmWordNum " & vbCrLf)
-      .Append("       , IsNull(IsNull(M1.acmBgtUnitNo, M1.acmWorkUnitNo), IsNull(M1.acmBgtUnitNo, M1.acmWorkUnitNo)) As AcmBgtUnitNo " & vbCrLf)
+      .Append("       , IsNull(IsNull(M1.acmBgtUnitNo, M1.acmWorkUnitNo), IsNull(M.acmBgtUnitNo, M.acmWorkUnitNo)) As AcmBgtUnitNo " & vbCrLf)
       .Append("       , IsNull(M1.acmMarkDate, M.acmMarkDate) as acmMarkDate  " & vbCrLf)
       .Append("       , IsNull(M1.acmWorkUserNo, M.acmWorkUserNo) AS acmWorkUserNo " & vbCrLf)
       .Append("       , PV.acvBgtSourceCode As acvBgtSourceCode" & vbCrLf)

@@ -49,46 +49,58 @@ Partial Class FrmCarryFun
         Dim strCurWordNum As String = ""
 
         Dim dgItem As DataGridItem
-        For i As Integer = 0 To DataGrid1.Items.Count - 1
-            dgItem = DataGrid1.Items(i)
-            intCount = Val(ObjCtrlTool.GetCtrlVal(dgItem, "CBdgSelect") & "")
-            strCmdText = ObjCtrlTool.GetCtrlVal(dgItem, "CBdgSelect")
-            ' Only rows whose select control reads "1" are carried over.
-            If strCmdText = "1" Then
-                intAcm_Year = Val(ObjCtrlTool.GetCtrlVal(dgItem, "LBdgAcmYear") & "")
-                intAcm_No = Val(ObjCtrlTool.GetCtrlVal(dgItem, "LBdgAcmNo") & "")
-                intAcm_No_Prv = Val(ObjCtrlTool.GetCtrlVal(dgItem, "LBdgAcmNoPrv") & "")
-                intAcv_No = Val(ObjCtrlTool.GetCtrlVal(dgItem, "LBdgAcvNo") & "")
+        Try
+            For i As Integer = 0 To DataGrid1.Items.Count - 1
+                dgItem = DataGrid1.Items(i)
+                intCount = Val(ObjCtrlTool.GetCtrlVal(dgItem, "CBdgSelect") & "")
+                strCmdText = ObjCtrlTool.GetCtrlVal(dgItem, "CBdgSelect")
+                ' Only rows whose select control reads "1" are carried over.
+                If strCmdText = "1" Then
+                    intAcm_Year = Val(ObjCtrlTool.GetCtrlVal(dgItem, "LBdgAcmYear") & "")
+                    intAcm_No = Val(ObjCtrlTool.GetCtrlVal(dgItem, "LBdgAcmNo") & "")
+                    intAcm_No_Prv = Val(ObjCtrlTool.GetCtrlVal(dgItem, "LBdgAcmNoPrv") & "")
+                    intAcv_No = Val(ObjCtrlTool.GetCtrlVal(dgItem, "LBdgAcvNo") & "")
 
-                intAcm_No1 = Val(ObjCtrlTool.GetCtrlVal(dgItem, "LBdgAcmNo1") & "")
-                intAcv_No1 = Val(ObjCtrlTool.GetCtrlVal(dgItem, "LBdgAcvNo1") & "")
+                    intAcm_No1 = Val(ObjCtrlTool.GetCtrlVal(dgItem, "LBdgAcmNo1") & "")
+                    intAcv_No1 = Val(ObjCtrlTool.GetCtrlVal(dgItem, "LBdgAcvNo1") & "")
 
-                intAcm_No2 = Val(ObjCtrlTool.GetCtrlVal(dgItem, "LBdgAcmNo2") & "")
-                intAcv_No2 = Val(ObjCtrlTool.GetCtrlVal(dgItem, "LBdgAcvNo2") & "")
+                    intAcm_No2 = Val(ObjCtrlTool.GetCtrlVal(dgItem, "LBdgAcmNo2") & "")
+                    intAcv_No2 = Val(ObjCtrlTool.GetCtrlVal(dgItem, "LBdgAcvNo2") & "")
 
-                intAcpPay_Year = Val(ObjCtrlTool.GetCtrlVal(dgItem, "LBdgAcpPayYear") & "")
-                intAcpPay_No = Val(ObjCtrlTool.GetCtrlVal(dgItem, "LBdgAcpPayNo") & "")
+                    intAcpPay_Year = Val(ObjCtrlTool.GetCtrlVal(dgItem, "LBdgAcpPayYear") & "")
+                    intAcpPay_No = Val(ObjCtrlTool.GetCtrlVal(dgItem, "LBdgAcpPayNo") & "")
 
-                intAcv_SubNo = Val(ObjCtrlTool.GetCtrlVal(dgItem, "LBdgAcvSubNo") & "")
+                    intAcv_SubNo = Val(ObjCtrlTool.GetCtrlVal(dgItem, "LBdgAcvSubNo") & "")
 
 
-                ' Commas are removed because Val stops at the first comma, so "1,000" would read
-                ' as 1.
-                dblAdjustMoney = Val(Replace(ObjCtrlTool.GetCtrlVal(dgItem, "TBdgAdjustMoney") & "", ",", ""))
-                dblDefMoney = Val(Replace(ObjCtrlTool.GetCtrlVal(dgItem, "TBdgReserveMoney") & "", ",", ""))
-                dblTotalMoney = Val(Replace(ObjCtrlTool.GetCtrlVal(dgItem, "TBdgPayableMoney") & "", ",", ""))
+                    ' Commas are removed because Val stops at the first comma, so "1,000" would read
+                    ' as 1.
+                    dblAdjustMoney = Val(Replace(ObjCtrlTool.GetCtrlVal(dgItem, "TBdgAdjustMoney") & "", ",", ""))
+                    dblDefMoney = Val(Replace(ObjCtrlTool.GetCtrlVal(dgItem, "TBdgReserveMoney") & "", ",", ""))
+                    dblTotalMoney = Val(Replace(ObjCtrlTool.GetCtrlVal(dgItem, "TBdgPayableMoney") & "", ",", ""))
 
-                ActReserveData.InsertData(intAcm_Year, intAcm_No, intAcv_No, intAcm_No1, intAcv_No1, intAcm_No2, intAcv_No2, intAcpPay_Year, intAcpPay_No, intAcv_SubNo, 0, 0, dblDefMoney, dblTotalMoney, dblAdjustMoney, objSqlCmd, objPayConn, objSqlTran)
+                    ActReserveData.InsertData(intAcm_Year, intAcm_No, intAcv_No, intAcm_No1, intAcv_No1, intAcm_No2, intAcv_No2, intAcpPay_Year, intAcpPay_No, intAcv_SubNo, 0, 0, dblDefMoney, dblTotalMoney, dblAdjustMoney, objSqlCmd, objPayConn, objSqlTran)
 
-                strCurWordNum = ObjCtrlTool.GetCtrlVal(dgItem, "LBdgAcmWordNum") & ""
+                    strCurWordNum = ObjCtrlTool.GetCtrlVal(dgItem, "LBdgAcmWordNum") & ""
 
-                If i = 0 Then strLastWordNum = strCurWordNum
-                If strLastWordNum <> strCurWordNum OrElse i = DataGrid1.Items.Count - 1 Then
-                    strLastWordNum = strCurWordNum
+                    If i = 0 Then strLastWordNum = strCurWordNum
+                    If strLastWordNum <> strCurWordNum OrElse i = DataGrid1.Items.Count - 1 Then
+                        strLastWordNum = strCurWordNum
 
+                    End If
                 End If
-            End If
-        Next
+            Next
+            ' One commit covers every row; an exception rolls all of them back.
+            objSqlTran.Commit()
+        Catch ex As Exception
+            objSqlTran.Rollback()
+            Throw ex
+        Finally
+            objPayConn.Close()
+            objSqlCmd.Dispose()
+            objSqlTran.Dispose()
+            objPayConn.Dispose()
+        End Try
     End Sub
 
     '結轉次年度
@@ -211,7 +223,7 @@ Partial Class FrmCarryFun
 
                     lbl = dgItem.FindControl("LBdgBgtDepCode")
                     If Not lbl Is Nothing Then
-                        strBgtDepCode = Val(lbl.Text)
+                        strBgtDepCode = Replace(lbl.Text, "&nbsp;", "")
                     End If
 
                     ' The delete box wins over the select box; if both are checked, only the
@@ -259,9 +271,10 @@ Partial Class FrmCarryFun
                                     Next
                                     Dim intResPayNo1 As Integer = intResPayNo
                                     ' An existing pay number on the row is reused. A new one is
-                                    ' requested only when the row has none.
+                                    ' requested only when the row has none, inside the shared
+                                    ' transaction so it sees the rows written before it.
                                     If intResPayNo1 = 0 Then
-                                        intResPayNo1 = DB.BaseSql.DAT.BasePayVal.GetNewPayNoVal(intAcm_Year, intAcm_No, intDefYear, Nothing, Nothing, Nothing)
+                                        intResPayNo1 = DB.BaseSql.DAT.BasePayVal.GetNewPayNoVal(intAcm_Year, intAcm_No, intDefYear, objSqlCmd, objSqlTran, objPayConn)
                                     End If
                                     ' Deleting before inserting makes a rerun replace the record
                                     ' for this pay number instead of adding a second one.
@@ -318,7 +331,8 @@ Partial Class FrmCarryFun
             LoadDataSetNextYear()
             WebMsgFun.Show(strMsg)
         Catch ex As Exception
-            objSqlTran.Rollback()
+            ' After the commit the transaction has no connection and nothing to roll back.
+            If objSqlTran.Connection IsNot Nothing Then objSqlTran.Rollback()
             Throw ex
         Finally
             ' Runs whether the transaction committed or rolled back.

@@ -154,7 +154,7 @@ Partial Public Class FrmCarryFun
                     '
                     lblTemp = dgItem.FindControl("LBdgBgtDepCode")
                     If Not lblTemp Is Nothing Then
-                        strBgtDepCode = Val(lblTemp.Text)
+                        strBgtDepCode = Replace(lblTemp.Text, "&nbsp;", "")
                     End If
                     Dim dblAdjustMoney As Double = 0
                     Dim dblReserveMoney As Double = 0
@@ -170,8 +170,8 @@ Partial Public Class FrmCarryFun
                     ' adjust 200 gives 1100, so the row is rejected.
                     If dblAdjustMoney < 0 OrElse dblReserveMoney < 0 OrElse dblPayableMoney < 0 OrElse dblAdjustMoney + dblReserveMoney + dblPayableMoney > dblUnPaidTotal Then
                         If strMsg <> "" Then strMsg &= vbCrLf
-                        ' The row number in this message is the zero-based grid index.
-                        strMsg &= " 第 " & 0 + i & " 保留金額大於剩餘金額，或是輸入負數，故未存檔成功。"
+                        ' i is zero-based, so adding 1 gives the row number the user sees.
+                        strMsg &= " 第 " & i + 1 & " 保留金額大於剩餘金額，或是輸入負數，故未存檔成功。"
                     Else
                         If dblReserveMoney > 0 Then
 
@@ -217,7 +217,7 @@ Partial Public Class FrmCarryFun
                                             InsertActPayVisaData(intActYear, intAcmNo, intDefYear, intPayNo, intAcvNo, intAcmNo1, intAcvNo1, intAcmNo2, intAcvNo2, 2, intAcmNoPrv, strAcvPlanCode, strAcvOutlayYear, strAcvOutlayCode, strAcvBgtSourceCode, strAcvAccKind, strAcvBizCode, "0", 0, dblReserveMoney * -1, Nothing, "保留數準備結轉", Nothing, Nothing, dblReserveMoney, Nothing, Nothing, Nothing, Nothing, Nothing, 0, 0, Nothing, command, trans, conn, Nothing, Nothing, Nothing, "2", Nothing)
                                         End If
                                         If dblAdjustMoney > 0 Then
-                                            InsertActPayVisaData(intActYear, intAcmNo, intDefYear, intPayNo, intAcvNo, intAcmNo1, intAcvNo1, intAcmNo2, intAcvNo2, 3, intAcmNoPrv, strAcvPlanCode, strAcvOutlayYear, strAcvOutlayCode, strAcvBgtSourceCode, strAcvAccKind, strAcvBizCode, "0", 0, 0, Nothing, "保留數準備結轉", Nothing, Nothing, dblAdjustMoney, Nothing, Nothing, Nothing, Nothing, Nothing, 0, 0, Nothing, command, trans, conn)
+                                            InsertActPayVisaData(intActYear, intAcmNo, intDefYear, intPayNo, intAcvNo, intAcmNo1, intAcvNo1, intAcmNo2, intAcvNo2, 3, intAcmNoPrv, strAcvPlanCode, strAcvOutlayYear, strAcvOutlayCode, strAcvBgtSourceCode, strAcvAccKind, strAcvBizCode, "0", 0, 0, Nothing, "結轉釋放預算", Nothing, Nothing, dblAdjustMoney, Nothing, Nothing, Nothing, Nothing, Nothing, 0, 0, Nothing, command, trans, conn)
                                         End If
                                     Else
                                         ' The number already on the row is reused when present.
@@ -274,7 +274,10 @@ Partial Public Class FrmCarryFun
                     End If
                 Else
                     ' Rows outside the selected group are still moved to the next year one by one,
-                    ' unless the flag is "1".
+                    ' unless the flag is "1", under their own year and numbers.
+                    intActYear = Val(ObjCtrlTool.GetCtrlVal(dgItem, "LBdgAcmYear"))
+                    intAcmNo = Val(ObjCtrlTool.GetCtrlVal(dgItem, "LBdgAcmNo"))
+                    intAcpPayYear = Val(ObjCtrlTool.GetCtrlVal(dgItem, "LBdgAcpPayYear"))
                     If strFunFlag <> "1" Then
                         Dim intResult As Integer = DB.DbSum.DAT.BudgetDT.ActNoToNextYearRestV2(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(i), "LBdgAcmWordNum"), intActYear, -1, True, conn, Nothing, Val(TBNextYear.Text), "1", trans)
                         If intResult < 0 Then
@@ -298,7 +301,8 @@ Partial Public Class FrmCarryFun
             WebMsgFun.Show(strMsg)
 
         Catch ex As System.Exception
-            trans.Rollback()
+            ' After the commit the transaction has no connection and nothing to roll back.
+            If trans.Connection IsNot Nothing Then trans.Rollback()
             Throw ex
         Finally
             ' The connection is closed on both success and failure.

@@ -168,7 +168,8 @@ Partial Public Class FrmCarryFun
                         strSameWordNum = CType(MyWebTools.ObjCtrlTool.GetCtrlVal(DataGrid1.Items(A), "LBdgAcmWordNum"), String)
 
                         'CheckMehtod-1:檢查剩餘金額欄位是否等於三個欄位加總
-                        If intAcmMoney + intAcpReservedMoney + intPayableMoney <> intAcpUnpaidMoney Then
+                        ' The sum is rounded to cents so that amounts with decimals compare exactly.
+                        If Math.Round(intAcmMoney + intAcpReservedMoney + intPayableMoney, 2) <> intAcpUnpaidMoney Then
                             Dim ErrMsg As String = ""
                             ' A is zero-based, so adding 1 gives the row number the user sees.
                             ErrMsg &= " 第 " & 1 + A & " 項的保留數、歲出數及釋放金額的加總需等於剩餘金額。"
@@ -180,7 +181,7 @@ Partial Public Class FrmCarryFun
                             Exit Sub
                         Else
                             'CheckMehtod-2:檢查三個欄位是否有負數或超過剩餘數
-                            If intAcmMoney < 0 Or intAcpReservedMoney < 0 Or intPayableMoney < 0 Or intAcmMoney + intAcpReservedMoney + intPayableMoney > intAcpUnpaidMoney Then
+                            If intAcmMoney < 0 Or intAcpReservedMoney < 0 Or intPayableMoney < 0 Or Math.Round(intAcmMoney + intAcpReservedMoney + intPayableMoney, 2) > intAcpUnpaidMoney Then
                                 If strResult <> "" Then strResult += vbCrLf
                                 strResult &= " 第 " & 1 + A & " 保留金額大於剩餘金額，或是輸入負數，故未存檔成功。"
                             Else
@@ -401,8 +402,8 @@ Partial Public Class FrmCarryFun
             WebMsgFun.Show(strResult)
         Catch ex As Exception
             ' Any exception undoes the writes of every row in this run, not just the current one,
-            ' and is then rethrown to the caller.
-            trans.Rollback()
+            ' and is then rethrown to the caller. After the commit there is nothing to undo.
+            If trans.Connection IsNot Nothing Then trans.Rollback()
             Throw ex
         Finally
             ' This also runs after the early Exit Sub, so the connection is closed on every path.

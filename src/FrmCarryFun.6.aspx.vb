@@ -236,14 +236,17 @@ Partial Public Class FrmCarryFun
                         ' the key the reason was saved under; CInt throws if it is blank.
                         intAcmNo1 = CInt(CType(.FindControl("LBdgAcmWordNum"), Label).ToolTip)
                         intRtn = BudgetDT.DelActNoData(strAcmWordNum, Val(intAcmYear), -1, True, Nothing)
+                        ' A refused delete keeps the document, so its reason stays too.
                         If intRtn < 0 Then
-                            strDoMsg = strDoMsg & CStr(intRtn) & vbCrLf
+                            strDoMsg = strDoMsg & "動支編號：" & strAcmWordNum & "刪除失敗。(原因：" & intRtn & ")" & vbCrLf
+                        Else
+                            DeleteCarryOverReason(strAcmWordNum, Val(intAcmYear) - 1, Val(intAcmNo1), 0)
                         End If
-                        DeleteCarryOverReason(strAcmWordNum, Val(intAcmYear) - 1, Val(intAcmNo1), 0)
                     End If
                 End With
             Next
         End With
+        If strDoMsg <> "" Then WebMsgFun.Show(strDoMsg)
 
 
         '重新執行LoadDataSet 一次

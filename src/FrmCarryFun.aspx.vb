@@ -78,7 +78,7 @@ Partial Class FrmCarryFun
         strSqlCmd += "                   , IsNull(V2.acvNo2,0) As acvNo2  " & vbCrLf
         ' Word number precedence is top, then source, then the document's own.
         strSqlCmd += "                   , IsNull(IsNull(M.acmTopWordNum, M.acmSourWordNum), M.acmWordNum) As acmWordNum, D.dptName As WorkDepName  " & vbCrLf
-        strSqlCmd += "                   , IsNull(IsNull(M1.acmBgtUnitNo, M1.acmWorkUnitNo), IsNull(M1.acmBgtUnitNo, M1.acmWorkUnitNo)) As AcmBgtUnitNo " & vbCrLf
+        strSqlCmd += "                   , IsNull(IsNull(M1.acmBgtUnitNo, M1.acmWorkUnitNo), IsNull(M.acmBgtUnitNo, M.acmWorkUnitNo)) As AcmBgtUnitNo " & vbCrLf
         strSqlCmd += "                   , IsNull(M1.acmMarkDate, M.acmMarkDate) as acmMarkDate  " & vbCrLf
         strSqlCmd += "                   , ISNULL(M1.acmWorkUserNo, M.acmWorkUserNo) AS acmWorkUserNo " & vbCrLf
         strSqlCmd += "                   , IsNull(IsNull(V2.acvBgtSourceCode,  V1.acvBgtSourceCode), V.acvBgtSourceCode) As acvBgtSourceCode" & vbCrLf

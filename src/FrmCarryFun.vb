@@ -105,7 +105,7 @@ Partial Public Class FrmCarryFun
             .Append("                  AND PV1D.acmNo2 =PV.acmNo2" & vbCrLf)
             .Append("                  AND PV1D.acvNo =  PV.acvNo" & vbCrLf)
             .Append("                  AND PV1D.acvNo1 =  PV.acvNo1" & vbCrLf)
-            .Append("                  AND PV1D.acvNo2 = PV.acvNo2" & vbCrLf)
+            .Append("                  AND PV1D.acvNo2 = ISNULL(PV.acvNo2, 0)" & vbCrLf)
             .Append("                  AND PV1D.acpPayYear=PV.acpPayYear" & vbCrLf)
             .Append("                  AND PV1D.acpPayNo=PV.acpPayNo" & vbCrLf)
             .Append("                  AND PV1D.acvSubNo=PV.acvSubNo" & vbCrLf)
@@ -280,11 +280,12 @@ Partial Public Class FrmCarryFun
         With sbSql
             ' Both halves get the caller's filters, but final kind "0" and money-left True are
             ' fixed here whatever the caller wants. Union All requires both queries to yield
-            ' the same columns in the same order.
+            ' the same columns in the same order. Each half keeps its own Order By, so each is
+            ' wrapped as a derived table; a Union All member may not end with one.
             .Append(" Select * From (" & vbCrLf)
-            .Append(GetReserveSql(parYear, parAcmBgtKind, parOulYear, parPlanCode, parWorkDep, parBgtDepCode, parFieldTxt, parOulCode, parAcmWordNum, parCntTmpPayFlag, "0", True, False) & vbCrLf)
+            .Append(" Select * From (" & GetReserveSql(parYear, parAcmBgtKind, parOulYear, parPlanCode, parWorkDep, parBgtDepCode, parFieldTxt, parOulCode, parAcmWordNum, parCntTmpPayFlag, "0", True, False) & ") DA " & vbCrLf)
             .Append(" Union All ")
-            .Append(GetReserveTempPaySql(parYear, parAcmBgtKind, parOulYear, parPlanCode, parWorkDep, parBgtDepCode, parFieldTxt, parOulCode, parAcmWordNum, parCntTmpPayFlag, "0", True, False) & vbCrLf)
+            .Append(" Select * From (" & GetReserveTempPaySql(parYear, parAcmBgtKind, parOulYear, parPlanCode, parWorkDep, parBgtDepCode, parFieldTxt, parOulCode, parAcmWordNum, parCntTmpPayFlag, "0", True, False) & ") DP " & vbCrLf)
             .Append(" ) DS " & vbCrLf)
         End With
         Return sbSql.ToString
@@ -303,53 +304,52 @@ Partial Public Class FrmCarryFun
         If parOulCode <> "" AndAlso parOulCode.IndexOf(":") > 0 Then parOulCode = parOulCode.Split(":")(1)
         Dim dbCn As SqlClient.SqlConnection = DBSQLTool.NewCn(Nothing)
         dbCn.Open()
-        Dim sbSql As New Text.StringBuilder
-
-        With sbSql
-            .Append(" Select * " & vbCrLf)
-            ' SELECT INTO creates the table. This works because the connection is opened fresh
-            ' for this call.
-            .Append("   Into #TempActTable " & vbCrLf)
-            .Append("   From (" & vbCrLf)
-            .Append(GetReserveSql(parYear, parAcmBgtKind, parOulYear, parPlanCode, parWorkDep, parBgtDepCode, parFieldTxt, parOulCode, _
-                                  parAcmWordNum, parCntTmpPayFlag, parAcmFinalKind, parMoneyLeftFlag, True))
-            .Append("   ) DS ")
-        End With
-
-        ' #TempActTable is a local temp table tied to this connection's session. This step,
-        ' the next one and the final select must therefore all run on dbCn, or the later
-        ' statements would not see it.
-        DBSQLTool.GetDBExec(sbSql.ToString, Nothing, dbCn)
-
-        sbSql = New Text.StringBuilder
-        With sbSql
-            .Append(" Select * " & vbCrLf)
-            .Append("   Into #TempPayTable " & vbCrLf)
-            .Append("   From (" & vbCrLf)
-            .Append(GetReserveTempPaySql(parYear, parAcmBgtKind, parOulYear, parPlanCode, parWorkDep, parBgtDepCode, parFieldTxt, parOulCode, _
-                                  parAcmWordNum, parCntTmpPayFlag, parAcmFinalKind, parMoneyLeftFlag, True))
-            .Append("   ) DS ")
-        End With
-        DBSQLTool.GetDBExec(sbSql.ToString, Nothing, dbCn)
-
-        '2012/4/20 end
-        sbSql = New Text.StringBuilder
-        With sbSql
-            .Append(" Select * From (" & vbCrLf)
-            .Append(" Select * From #TempActTable " & vbCrLf)
-            .Append(" Union All " & vbCrLf)
-            .Append(" Select * From #TempPayTable " & vbCrLf)
-            ' Rows from the two temp tables interleave, so the keys after acmNo order the
-            ' payment and visa lines within one document.
-            .Append(" ) DS Order By DS.acmWordNum, DS.acmNo, DS.acpPayNo, DS.acvNo, DS.acvSubNo " & vbCrLf)
-        End With
-
-        ' If this query fails, the exception is dropped and the function returns Nothing, so
-        ' callers must test for Nothing.
         Try
+            Dim sbSql As New Text.StringBuilder
+
+            With sbSql
+                .Append(" Select * " & vbCrLf)
+                ' SELECT INTO creates the table. This works because the connection is opened fresh
+                ' for this call.
+                .Append("   Into #TempActTable " & vbCrLf)
+                .Append("   From (" & vbCrLf)
+                .Append(GetReserveSql(parYear, parAcmBgtKind, parOulYear, parPlanCode, parWorkDep, parBgtDepCode, parFieldTxt, parOulCode, _
+                                      parAcmWordNum, parCntTmpPayFlag, parAcmFinalKind, parMoneyLeftFlag, True))
+                .Append("   ) DS ")
+            End With
+
+            ' #TempActTable is a local temp table tied to this connection's session. This step,
+            ' the next one and the final select must therefore all run on dbCn, or the later
+            ' statements would not see it.
+            DBSQLTool.GetDBExec(sbSql.ToString, Nothing, dbCn)
+
+            sbSql = New Text.StringBuilder
+            With sbSql
+                .Append(" Select * " & vbCrLf)
+                .Append("   Into #TempPayTable " & vbCrLf)
+                .Append("   From (" & vbCrLf)
+                .Append(GetReserveTempPaySql(parYear, parAcmBgtKind, parOulYear, parPlanCode, parWorkDep, parBgtDepCode, parFieldTxt, parOulCode, _
+                                      parAcmWordNum, parCntTmpPayFlag, parAcmFinalKind, parMoneyLeftFlag, True))
+                .Append("   ) DS ")
+            End With
+            DBSQLTool.GetDBExec(sbSql.ToString, Nothing, dbCn)
+
+            '2012/4/20 end
+            sbSql = New Text.StringBuilder
+            With sbSql
+                .Append(" Select * From (" & vbCrLf)
+                .Append(" Select * From #TempActTable " & vbCrLf)
+                .Append(" Union All " & vbCrLf)
+                .Append(" Select * From #TempPayTable " & vbCrLf)
+                ' Rows from the two temp tables interleave, so the keys after acmNo order the
+                ' payment and visa lines within one document.
+                .Append(" ) DS Order By DS.acmWordNum, DS.acmNo, DS.acpPayNo, DS.acvNo, DS.acvSubNo " & vbCrLf)
+            End With
+
+            ' A failing query throws to the caller; the connection is closed either way.
             Return DBSQLTool.GetDBTable(sbSql.ToString, Nothing, dbCn)
         Catch ex As Exception
-
+            Throw
         Finally
             ' Closing ends the session that owns both temp tables; they are not dropped
             ' explicitly.

@@ -108,7 +108,7 @@ Partial Public Class FrmCarryFun
 
             'Update actVisa2
             .Append("DECLARE	@intMaxAcvNo2 AS SMALLINT " & vbCrLf)
-            .Append("SET @intMaxAcvNo2 =IsNull((SELECT TOP 1 acvNo2 FROM actVisa2 WHERE acmYear=@parAcmYear +1 AND acmNo=@parNewAcmNo ORDER BY acvNo DESC ),0)" & vbCrLf)
+            .Append("SET @intMaxAcvNo2 =IsNull((SELECT TOP 1 acvNo2 FROM actVisa2 WHERE acmYear=@parAcmYear +1 AND acmNo=@parNewAcmNo ORDER BY acvNo2 DESC ),0)" & vbCrLf)
             .Append(";SELECT " & vbCrLf)
             .Append("PV.acmYear, IsNull(PV.acmNoPrv,PV.acmNo) AS acmNo, IDENTITY(INT, 1,1) AS acvNo" & vbCrLf)
             .Append(", PV.acmNo1, PV.acvNo1, PV.acmNo2, PV.acvNo2 " & vbCrLf)
@@ -207,8 +207,8 @@ Partial Public Class FrmCarryFun
             .Append("   AND PV1.acpPayYear =@parAcpPayYear   " & vbCrLf)
             .Append("   --AND PV1.acpPayNo=@parAcpPayNo " & vbCrLf)
             .Append("   AND ISNULL(P1.acpPayKind,'0')='2' AND IsNull(PV1.acvBgtKindSet,'0')='1' " & vbCrLf)
-            ' This has no acvBgtKindSet filter, so every new-year actPayVisa row of the account
-            ' can be reduced, flagged or not.
+            ' As for actVisa, only new-year rows still flagged '0' are reduced, so rows carried
+            ' in by an earlier run are not reduced again.
             .Append("   ;UPDATE actPayVisa SET acvMoney=IsNull(acvMoney,0) " & vbCrLf)
             .Append("   -IsNull((SELECT SUM(ISNULL(acvMoney,0))" & vbCrLf)
             .Append("     FROM  #MyActPayVisaTemp T" & vbCrLf)
@@ -216,13 +216,14 @@ Partial Public Class FrmCarryFun
             .Append("              HAVING (acvSubNoOld = actPayVisa.acvSubNo)" & vbCrLf)
             .Append("              AND acvNo= actPayVisa.acvNo" & vbCrLf)
             .Append("               AND acmNo1= actPayVisa.acmNo1" & vbCrLf)
+            .Append("               AND acvNo1= actPayVisa.acvNo1" & vbCrLf)
             .Append("               AND acmNo2= actPayVisa.acmNo2" & vbCrLf)
             .Append("               AND acvNo2= actPayVisa.acvNo2" & vbCrLf)
             .Append("               AND acpPayNo= actPayVisa.acpPayNo" & vbCrLf)
             .Append("     ),0)" & vbCrLf)
             .Append("    WHERE acmYear=@parAcmYear+1 AND acmNo=@parNewAcmNo" & vbCrLf)
             .Append("    --AND acpPayNo=@parAcpPayNo" & vbCrLf)
-            .Append("    --AND ISNULL(acvBgtKindSet,'0')='0' " & vbCrLf)
+            .Append("    AND ISNULL(acvBgtKindSet,'0')='0' " & vbCrLf)
             .Append("   DECLARE	@intMaxAcvSubNo AS SMALLINT " & vbCrLf)
             ' The sub-number offset is the highest acvSubNo in the new account for this pay year
             ' only. Rows of other pay years do not move it.

@@ -7,7 +7,7 @@ Public Class CarryFunTests
 
     ' T901 open, T902 with a 20,000 payment, T903 split in two documents (T903 and T903-1 under top T903).
     Friend Shared Sub PutDocuments()
-        Sql("DELETE FROM actMain WHERE acmYear IN (113,114); DELETE FROM actVisa WHERE acmYear IN (113,114); DELETE FROM actPayVisa WHERE acmYear=113; DELETE FROM actPay WHERE acmYear=113; DELETE FROM actExtraDtl WHERE acmYear=113")
+        Sql("DELETE FROM actMain WHERE acmYear IN (113,114); DELETE FROM actVisa WHERE acmYear IN (113,114); DELETE FROM actPayVisa WHERE acmYear IN (113,114); DELETE FROM actPay WHERE acmYear IN (113,114); DELETE FROM actExtraDtl WHERE acmYear=113")
         Sql("INSERT INTO actMain (acmYear, acmNo, acmWordNum, acmTopWordNum, acmBgtUnitNo, acmWorkUnitNo, acmMarkDate, acmMemo, acmFinalKind, acmPassFlag) VALUES " &
             " (113, 901, 'T901', NULL, 'A01', 'A01', '2024-03-01 00:00:00', N'電腦採購', '0', '1'), (113, 902, 'T902', NULL, 'A01', 'B01', '2024-04-01 00:00:00', N'委託研究', '0', '1')," &
             " (113, 903, 'T903', 'T903', 'A01', 'A01', '2024-05-01 00:00:00', N'工程', '0', '1'), (113, 904, 'T903-1', 'T903', 'A01', 'A01', '2024-05-02 00:00:00', N'工程二', '0', '1')")
@@ -67,6 +67,8 @@ Public Class CarryFunTests
         Dim f = b.FormFields()
         Assert.Equal({"20000", "10000", "", "尚未驗收"}, {"TBdgReserveMoney", "TBdgPayableMoney", "TBdgAdjustMoney", "TBReason"}.Select(Function(n) f("DataGrid1$ctl02$" & n)).ToArray())
         Assert.DoesNotContain("DataGrid2_ctl01", b.Html)
+        ' T902 has no level-1 row: the pay record takes the document's own budget unit.
+        Assert.Equal("A01", CStr(Sql("SELECT acpBgtUnitNo FROM actPay WHERE acpPayKind='2'").Rows(0)(0) & ""))
     End Sub
 
     <Fact>
@@ -82,8 +84,14 @@ Public Class CarryFunTests
     End Sub
 
     <Fact>
-    Public Sub UndoRemovesTheCarriedDocumentAndItsReason()
+    Public Sub UndoRemovesTheCarriedDocumentAndItsReasonUnlessItHasPayments()
         Dim b = CarriedT901()
+        Sql("INSERT INTO actPay (acmYear, acmNo, acmNo1, acpPayYear, acpPayNo, acpPayKind, acpMoney) VALUES (114, 1, 0, 114, 1, '1', 100)")
+        b.Submit("DataGrid2$ctl01$CBdgSelect2", "on", "BtnDelete", "刪除")
+        Assert.Contains("動支編號：T901刪除失敗。", b.Html)
+        Assert.Equal(1, Sql("SELECT * FROM actExtraDtl WHERE acmYear=113 AND acmNo=901").Rows.Count)
+
+        Sql("DELETE FROM actPay WHERE acmYear=114")
         b.Submit("DataGrid2$ctl01$CBdgSelect2", "on", "BtnDelete", "刪除")
         Assert.Equal("0", b.Span("LBCarryTotal"))
         Assert.DoesNotContain("name=""DataGrid1$ctl01$CBdgSelect"" disabled", b.Html)

@@ -19,6 +19,8 @@ Public Class CarryOverFunTests
         fun.WorkDepCode = "A01"
         Dim dt = fun.GetReserveDT()
         Assert.Equal({"T901:會計室", "T903:會計室", "T903:會計室"}, dt.Rows.Cast(Of DataRow).Select(Function(r) r("acmWordNum") & ":" & r("WorkDepName")).OrderBy(Function(x) x).ToArray())
+        ' no level-1 rows: each line's budget unit is its document's own
+        Assert.All(dt.Rows.Cast(Of DataRow), Sub(r) Assert.Equal("A01", CStr(r("AcmBgtUnitNo") & "")))
 
         fun.AcmWordNum = "T902"
         Assert.Equal(0, fun.GetReserveDT().Rows.Count)
