@@ -517,11 +517,12 @@ Public Class FrmCarryOver
 
             If CType(LvItm.FindControl("CBdgSelect"), CheckBox).Checked And CType(LvItm.FindControl("CBdgSelect"), CheckBox).Enabled Then
 
-                Dim LvOutlayStr As String
+                Dim LvOutlayStr As String = Nothing
                 Dim intIndex As Integer
 
                 ' Selected outlay values are joined with commas, e.g. "A,B". With none selected,
-                ' Nothing is passed. The string is the same for every row.
+                ' Nothing is passed. The string starts empty for each row, so it is the same for
+                ' every row.
                 For intIndex = 0 To Me.CBLOutlay.Items.Count - 1
                     If Me.CBLOutlay.Items(intIndex).Selected Then
                         If Len(Trim(LvOutlayStr)) > 0 Then
@@ -536,14 +537,16 @@ Public Class FrmCarryOver
                 ' text into 0.
                 LvResult = DB.DbSum.DAT.BudgetDT.ActNoToNextYearRest(LvItm.Cells(4).Text, LvItm.Cells(3).Text, , True, , LvOutlayStr, CInt(Val(Me.TBNextYear.Text)))
 
+                ' A refused carry moves nothing, so no reason is kept for it.
                 If LvResult < 0 Then
-                    LvMsg += CStr(LvResult)
+                    LvMsg += "動支編號：" & LvItm.Cells(4).Text & "更新失敗。(原因：" & LvResult & ")" & vbCrLf
+                Else
+                    UpdateCarryOverReason(LvItm.Cells(4).Text, CInt(LvItm.Cells(3).Text), CInt(Val(LvItm.Cells(12).Text)), CInt(Val(LvItm.Cells(13).Text)), Trim(CType(LvItm.FindControl("TBReason"), TextBox).Text))
                 End If
-
-                UpdateCarryOverReason(LvItm.Cells(4).Text, CInt(LvItm.Cells(3).Text), CInt(Val(LvItm.Cells(12).Text)), CInt(Val(LvItm.Cells(13).Text)), Trim(CType(LvItm.FindControl("TBReason"), TextBox).Text))
             End If
 
         Next
+        If LvMsg <> "" Then ToolsFun.WebMsgFun.Show(LvMsg)
 
         ' Rebinding both grids moves carried rows out of the open totals and into the carried
         ' list.
@@ -689,18 +692,20 @@ Public Class FrmCarryOver
 
                 LvResult = DB.DbSum.DAT.BudgetDT.DelActNoData(LvItm.Cells(4).Text, CInt(LvItm.Cells(3).Text))
 
+                ' A refused delete keeps the carried document, so its reason stays too.
                 If LvResult < 0 Then
 
-                    LvMsg += CStr(LvResult) & vbCrLf
+                    LvMsg += "動支編號：" & LvItm.Cells(4).Text & "刪除失敗。(原因：" & LvResult & ")" & vbCrLf
+                Else
+                    ' Subtracting 1 from the year in column 3 addresses the year the reason was
+                    ' stored under at carry time, e.g. 114 gives 113. Column 19 supplies the number.
+                    DeleteCarryOverReason(LvItm.Cells(4).Text, Val(LvItm.Cells(3).Text) - 1, Val(LvItm.Cells(19).Text))
                 End If
-
-                ' Subtracting 1 from the year in column 3 addresses the year the reason was stored
-                ' under at carry time, e.g. 114 gives 113. Column 19 supplies the number.
-                DeleteCarryOverReason(LvItm.Cells(4).Text, Val(LvItm.Cells(3).Text) - 1, Val(LvItm.Cells(19).Text))
 
             End If
 
         Next
+        If LvMsg <> "" Then ToolsFun.WebMsgFun.Show(LvMsg)
 
         Me.LoadDataSet()
         Me.LoadDataSetNextYear()

@@ -648,16 +648,17 @@ Public Class FrmCarryReserve
         With parSqlCm
             .CommandText = "Delete From actPay " & _
                                     " Where acmYear=@paracmYear And acmNo=@paracmNo And acpPayYear=@paracpPayYear  " & _
-                                    " and acmNo1=@parAcmNo1 And acpPayKind='2' "
+                                    " and acmNo1=@parAcmNo1 And acpPayKind='2' And acpPayNo=@paracpPayNo "
 
             With .Parameters
                 .Add(New SqlParameter("@paracmYear", (DataGrid1.Items(parIndex).Cells(2).Text)))
                 ' acmNo comes from cell 18, the same cell UpdateAddData inserts as acmNo, so a
-                ' delete finds the header that was added. The statement removes every kind '2'
-                ' header for this year, number, acmNo1 and pay year, not just a single pay number.
+                ' delete finds the header that was added. Only the row's own pay number (cell 14)
+                ' goes; the other lines of the document keep theirs.
                 .Add(New SqlParameter("@paracmNo", (DataGrid1.Items(parIndex).Cells(18).Text)))
                 .Add(New SqlParameter("@paracmNo1", (DataGrid1.Items(parIndex).Cells(12).Text)))
                 .Add(New SqlParameter("@paracpPayYear", (TBYear.Text)))
+                .Add(New SqlParameter("@paracpPayNo", Val(DataGrid1.Items(parIndex).Cells(14).Text)))
             End With
             .ExecuteNonQuery()
             .Parameters.Clear()
@@ -671,7 +672,7 @@ Public Class FrmCarryReserve
         If parSqlCm.Parameters.Count > 0 Then parSqlCm.Parameters.Clear()
 
         strSqlCmd = " Delete From actPayVisa Where acmYear = @paracmYear and acmNo=@paracmNo  "
-        strSqlCmd += " And acpPayYear=@paracpPayYear  And acmNo1=@parAcmNo1  "
+        strSqlCmd += " And acpPayYear=@paracpPayYear  And acmNo1=@parAcmNo1 And acpPayNo=@paracpPayNo  "
         strSqlCmd += " And acpPayNo in (select acpPayNo  From actPay " & _
                      " Where acmYear=actPayVisa.acmYear And acmNo=actPayVisa.acmNo" & _
                      " And acpPayYear=actPayVisa.acpPayYear  " & _
@@ -684,6 +685,7 @@ Public Class FrmCarryReserve
                 .Add(New SqlParameter("@paracmNo", DataGrid1.Items(parIndex).Cells(18).Text))
                 .Add(New SqlParameter("@paracmNo1", DataGrid1.Items(parIndex).Cells(12).Text))
                 .Add(New SqlParameter("@paracpPayYear", TBYear.Text))
+                .Add(New SqlParameter("@paracpPayNo", Val(DataGrid1.Items(parIndex).Cells(14).Text)))
             End With
             .ExecuteNonQuery()
             .Parameters.Clear()
@@ -727,7 +729,7 @@ Public Class FrmCarryReserve
 
         End With
         With parSqlCm
-            .Parameters("@paracmYear").Value = Val(DataGrid1.Items(parIndex).Cells(1).Text)
+            .Parameters("@paracmYear").Value = Val(DataGrid1.Items(parIndex).Cells(2).Text)
             .Parameters("@paracmNo").Value = Val(DataGrid1.Items(parIndex).Cells(11).Text)
             .Parameters("@paracpPayYear").Value = Val(TBYear.Text)
             .Parameters("@paracpPayNo").Value = Val(DataGrid1.Items(parIndex).Cells(14).Text)

@@ -48,6 +48,8 @@ Public Class CarryOverTests
         Sql("INSERT INTO actPay (acmYear, acmNo, acmNo1, acpPayYear, acpPayNo, acpPayKind, acpMoney) VALUES (114, 1, 0, 114, 1, '1', 100)")
         b.Submit("DataGrid2$ctl01$CBdgSelect2", "on", "BtnDelete", "刪除")
         Assert.Equal({"T902"}, NextYearWordNums())
+        Assert.Contains("動支編號：T902刪除失敗。", b.Html)
+        Assert.Equal(1, Sql("SELECT * FROM actExtraDtl WHERE acmYear=113").Rows.Count)
 
         Sql("DELETE FROM actPay WHERE acmYear=114")
         b.Submit("DataGrid2$ctl01$CBdgSelect2", "on", "BtnDelete", "刪除")
@@ -61,6 +63,9 @@ Public Class CarryOverTests
         Dim b = Listed("FrmCarryOver.aspx")
         b.Submit("CBLOutlay$0", "3201010000", "DataGrid1$ctl01$CBdgSelect", "on", "DataGrid1$ctl02$CBdgSelect", "on", "BtnCarryNext", "結轉至下年度")
         Assert.Equal({"T901"}, NextYearWordNums())
+        ' T902 has no line of the ticked plan: it is refused and keeps no reason.
+        Assert.Contains("動支編號：T902更新失敗。", b.Html)
+        Assert.Equal(0, Sql("SELECT * FROM actExtraDtl WHERE acmWordNum='T902'").Rows.Count)
     End Sub
 
     <Fact>
@@ -75,18 +80,25 @@ Public Class CarryOverTests
 
     <Fact>
     Public Sub CarryReserveSaveAddsThenAddsToThenDeletesTheReserve()
+        ' T902 dated in the year before its own, with a second line (row 3) that keeps its reserve.
         Dim b = Listed("FrmCarryReserve.aspx")
-        b.Submit("DataGrid1$ctl02$CBdgSelect", "on", "DataGrid1$ctl02$TBdgMoney", "10000", "BtnSave", "存檔")
+        Sql("UPDATE actMain SET acmMarkDate='2023-12-20 00:00:00' WHERE acmNo=902")
+        Sql("INSERT INTO actVisa (acmYear, acmNo, acvNo, acvPlanCode, acvOutlayYear, acvOutlayCode, acvAccKind, acvPrePayFlag, acvMoney) VALUES (113, 902, 2, '3201020000', 113, '02', '1', '0', 8000)")
+        b.Submit("BtnList", "列出")
+        b.Submit("DataGrid1$ctl02$CBdgSelect", "on", "DataGrid1$ctl02$TBdgMoney", "10000", "DataGrid1$ctl03$CBdgSelect", "on", "DataGrid1$ctl03$TBdgMoney", "3000", "BtnSave", "存檔")
         Assert.Equal("10000", b.Row("DataGrid1", "T902")(7))
         Assert.Equal(20000, CDbl(Sql("SELECT acvAdjustMoney FROM actPayVisa WHERE acmYear=113 AND acmNo=902 AND acpPayNo=2").Rows(0)(0)))
 
         b.Submit("DataGrid1$ctl02$CBdgSelect", "on", "DataGrid1$ctl02$TBdgMoney", "4000", "BtnSave", "存檔")
         Assert.Equal("4000", b.Row("DataGrid1", "T902")(7))
-        Assert.Equal(1, Sql("SELECT * FROM actPay WHERE acpPayKind='2'").Rows.Count)
+        Assert.Equal(2, Sql("SELECT * FROM actPay WHERE acpPayKind='2'").Rows.Count)
 
         b.Submit("DataGrid1$ctl02$CBDel", "on", "BtnSave", "存檔")
         Assert.Equal("30000", b.Row("DataGrid1", "T902")(7))
-        Assert.Equal(0, Sql("SELECT * FROM actPay WHERE acpPayKind='2'").Rows.Count)
+        ' Only row 2's records go; row 3's (pay no. 3) stay.
+        For Each t In {"actPay WHERE acpPayKind='2'", "actPayVisa WHERE acmNo=902 AND acpPayNo>1"}
+            Assert.Equal({3}, Sql("SELECT acpPayNo FROM " & t).Rows.Cast(Of DataRow).Select(Function(r) CInt(r(0))).ToArray())
+        Next
     End Sub
 
     <Fact>
