@@ -80,15 +80,15 @@ Namespace DB.LSBAct.DAT
 
     Public Class ReportFun
         ''' <summary>
-        ''' The text to put after FROM for the pay detail of the command's @parAcmYear up to @EDate: visa lines not yet
-        ''' paid (acvMoney_Kind 1), and prepaid payment lines (acvMoney_Kind 11). acvMoney_resFlag 2
+        ''' The text to put after FROM for the pay detail of the command's @parAcmYear up to @EDate (a date text, e.g.
+        ''' 2024/03/31): visa lines not yet paid (acvMoney_Kind 1), and prepaid payment lines (acvMoney_Kind 11). acvMoney_resFlag 2
         ''' would mark an offset account; none is kept here.
         ''' </summary>
         Public Shared Function CreatePayDetailTmpDT(ByVal parEDate As String, ByVal parSDate As String, ByVal parKind As Integer, ByVal parYear As Integer _
                                                     , ByVal parVisaFlag As Boolean, ByVal parPayFlag As Boolean, ByVal parPay1Flag As Boolean, ByVal parAdjFlag As Boolean, ByVal parOffSetFlag As Boolean _
                                                     , ByVal parTableName As String, ByVal parSqlCn As SqlConnection, ByVal parDropFlag As Boolean, ByVal parSqlTrans As SqlTransaction) As String
-            Dim dateCond = If(parEDate <> Nothing, " AND M.acmMarkDate <= @EDate ", "")
-            Dim payDateCond = If(parEDate <> Nothing, " AND P.acpMarkDate <= @EDate ", "")
+            Dim dateCond = If(parEDate <> Nothing, " AND M.acmMarkDate <= CONVERT(datetime, @EDate) ", "")
+            Dim payDateCond = If(parEDate <> Nothing, " AND P.acpMarkDate <= CONVERT(datetime, @EDate) ", "")
             Return " ( SELECT V.acmYear, V.acmNo, IsNull(V.acmNoPrv, V.acmNo) AS acmNoPrv, 0 AS acmNo1, V.acvOutlayYear, V.acvAccKind, V.acvPlanCode, V.acvOutlayCode " &
                    "   , V.acvMemo, V.acvPrePayFlag, V.acvBgtKindSet " &
                    "   , IsNull(V.acvMoney,0) - IsNull((SELECT SUM(IsNull(PV.acvMoney,0) + IsNull(PV.acvAdjustMoney,0)) FROM actPayVisa PV JOIN actPay P ON P.acmYear=PV.acmYear AND P.acmNo=IsNull(PV.acmNoPrv, PV.acmNo) AND P.acpPayYear=PV.acpPayYear AND P.acpPayNo=PV.acpPayNo " &

@@ -23,7 +23,7 @@ Public Class FrmPrint
         intDefMonth = Session("Default_Month")
         '設定年度
         LBAcmYear.Text = intDefYear & "年度資料"
-        TBEDate.Text = (intDefYear + 1) & "/12/31"
+        If Not IsPostBack Then TBEDate.Text = (intDefYear + 1) & "/12/31"
         '--------------------------------------
         '20151021 權控
         Dim arryMode As String()
@@ -60,9 +60,9 @@ Public Class FrmPrint
         End If
         '設定年度
         LBAcmYear.Text = intDefYear & "年度資料"
-        ' This runs on every load, postbacks included, and after the branch above, so it sets the
-        ' date BtnPrint_Click reads. Default_Year 113 gives 114/12/31.
-        TBEDate.Text = (intDefYear + 1) & "/12/31"
+        ' On the first load this comes after the branch above, so the page opens with it:
+        ' Default_Year 113 gives 114/12/31. A postback keeps the date the user entered.
+        If Not IsPostBack Then TBEDate.Text = (intDefYear + 1) & "/12/31"
         '-------------------
 
 
@@ -73,8 +73,11 @@ Public Class FrmPrint
         Dim MyConn As SqlConnection = NewConn(Nothing, Nothing)
         Dim MyRpt As DataTable
         MyConn.Open()
-        MyRpt = ReportsClass.ShowRpt09(intDefYear + 1, Nothing, Nothing, TBEDate.Text, Nothing, 0, Nothing, MyConn)
-        CloseConn(MyConn)
+        Try
+            MyRpt = ReportsClass.ShowRpt09(intDefYear + 1, Nothing, Nothing, TBEDate.Text, Nothing, 0, Nothing, MyConn)
+        Finally
+            CloseConn(MyConn)
+        End Try
         ' Val turns a missing or non-numeric flag into 0, and "0#" pads it to two digits. A flag
         ' of 9 gives Report09.xls and a blank flag gives Report00.xls.
         ShowExcelObj.ShowExcel(MyRpt, "Report" & Format(Val(strRptFlag), "0#") & ".xls", Nothing, True, Nothing, True, Nothing, 1, 0, "1", Nothing, Nothing)

@@ -29,124 +29,128 @@ Public Class ReportsClass
 
         Dim Cn As SqlConnection = ToolsFun.MsDbFun.NewConn
         Cn.Open()
-        Dim Sql = ""
+        Try
+            Dim Sql = ""
 
-        Dim MyDT As DataTable = GetPayDetailRpt09DT(parAcmYear, , parBDate, parEDate, , 0, , Cn)
-        ' Columns are added without a type, so every value is stored as text. Amounts are turned
-        ' back into numbers with Val before adding.
-        Dim OurDT As New DataTable
-        OurDT.Columns.Add("acmWordNum")
-        OurDT.Columns.Add("DataDate")
-        OurDT.Columns.Add("DataNo")
-        OurDT.Columns.Add("DataYear")
-        OurDT.Columns.Add("Memo")
-        OurDT.Columns.Add("PayName")
-        OurDT.Columns.Add("ContractDate")
-        OurDT.Columns.Add("Reason")
-        OurDT.Columns.Add("AccSubject")
-        OurDT.Columns.Add("ShouldPay")
-        OurDT.Columns.Add("ShouldKeep")
-        OurDT.Columns.Add("UnPaid")
-        OurDT.Columns.Add("UnKeep")
-        OurDT.Columns.Add("TotalPay")
-        OurDT.Columns.Add("TotalKeep")
+            Dim MyDT As DataTable = GetPayDetailRpt09DT(parAcmYear, , parBDate, parEDate, , 0, , Cn)
+            ' Columns are added without a type, so every value is stored as text. Amounts are turned
+            ' back into numbers with Val before adding.
+            Dim OurDT As New DataTable
+            OurDT.Columns.Add("acmWordNum")
+            OurDT.Columns.Add("DataDate")
+            OurDT.Columns.Add("DataNo")
+            OurDT.Columns.Add("DataYear")
+            OurDT.Columns.Add("Memo")
+            OurDT.Columns.Add("PayName")
+            OurDT.Columns.Add("ContractDate")
+            OurDT.Columns.Add("Reason")
+            OurDT.Columns.Add("AccSubject")
+            OurDT.Columns.Add("ShouldPay")
+            OurDT.Columns.Add("ShouldKeep")
+            OurDT.Columns.Add("UnPaid")
+            OurDT.Columns.Add("UnKeep")
+            OurDT.Columns.Add("TotalPay")
+            OurDT.Columns.Add("TotalKeep")
 
-        Dim SysOrgName As String = GetSysOrgName()
-        For i = 0 To MyDT.Rows.Count - 1
-            Dim MyRow As DataRow = OurDT.NewRow()
-            MyRow("DataDate") = SysOrgName & WNumToCNum(MyDT.Rows(i).Item("acmYear")) & "年度暨以前年度歲出保留申請表"
-            ' Idx has no initializer, so VB keeps its value from one pass of the loop to the next.
-            ' Detail rows are numbered 1, 2, 3 across the whole table, and subtotal rows get a
-            ' blank number. Adding "= 0" would restart the count on every row.
-            Dim Idx As Integer
-            If MyDT.Rows(i).Item("AutoCnt") = "0" Then
-                Idx += 1
-                MyRow("DataNo") = Idx
-            Else
-                MyRow("DataNo") = ""
-            End If
-            MyRow("DataYear") = MyDT.Rows(i).Item("acmYear")
-            MyRow("acmWordNum") = MyDT.Rows(i).Item("acmWordNum")
-            MyRow("Memo") = MyDT.Rows(i).Item("acvMemo")
-            MyRow("PayName") = MyDT.Rows(i).Item("acmPayName")
-            ' If both dates are empty, the cell is empty. Otherwise start and end are stacked with
-            ' a "|" line between them, e.g. "112/1/5", "|", "112/12/31". Concatenating with ""
-            ' turns DBNull into an empty string.
-            MyRow("ContractDate") = IIf(MyDT.Rows(i).Item("acmProdCaseSDate") & "" = "" And MyDT.Rows(i).Item("acmProdCaseEDate") & "" = "", "", MyDT.Rows(i).Item("acmProdCaseSDate") & vbCrLf & "|" & vbCrLf & MyDT.Rows(i).Item("acmProdCaseEDate"))
-            MyRow("Reason") = MyDT.Rows(i).Item("acmReason")
-
-
-            ' Code names are looked up only for detail rows; subtotal rows keep their label in
-            ' Memo.
-            If MyDT.Rows(i).Item("AutoCnt") = 0 Then
-                Dim DT As DataTable
-                Dim Index As Integer
-                Dim LookupCmd As SqlCommand
-                If MyDT.Rows(i).Item("acvPlanCode") & "" <> "" Then
-                    ' The LIKE runs backwards: it finds every plan code that is a prefix of the
-                    ' row's code. A code and its parents at levels 3 to 4 all match, e.g. "AB" and
-                    ' "ABCD" for "ABCD", and their names are joined with "—". Code tables are
-                    ' versioned by outlay year.
-                    Sql = " Select plnPlanName From codPlanCode Where codCodeVer=@OutlayYear And @PlanCode  Like plnPlanCode + '%' " _
-                                            & " And (plnLevel >= 3 AND plnLevel <= 4 )  "
-                    LookupCmd = New SqlCommand(Sql, Cn)
-                    LookupCmd.Parameters.AddWithValue("@OutlayYear", MyDT.Rows(i).Item("acvOutlayYear"))
-                    LookupCmd.Parameters.AddWithValue("@PlanCode", MyDT.Rows(i).Item("acvPlanCode") & "")
-                    DT = ToolsFun.MsDbFun.GetDbTable(LookupCmd)
-
-                    For Index = 0 To DT.Rows.Count - 1
-                        If MyRow("AccSubject") & "" <> "" Then
-                            MyRow("AccSubject") &= "—"
-                        End If
-                        MyRow("AccSubject") &= DT.Rows(Index).Item(0)
-                    Next
+            Dim SysOrgName As String = GetSysOrgName()
+            For i = 0 To MyDT.Rows.Count - 1
+                Dim MyRow As DataRow = OurDT.NewRow()
+                MyRow("DataDate") = SysOrgName & WNumToCNum(MyDT.Rows(i).Item("acmYear")) & "年度暨以前年度歲出保留申請表"
+                ' Idx has no initializer, so VB keeps its value from one pass of the loop to the next.
+                ' Detail rows are numbered 1, 2, 3 across the whole table, and subtotal rows get a
+                ' blank number. Adding "= 0" would restart the count on every row.
+                Dim Idx As Integer
+                If MyDT.Rows(i).Item("AutoCnt") = "0" Then
+                    Idx += 1
+                    MyRow("DataNo") = Idx
+                Else
+                    MyRow("DataNo") = ""
                 End If
-                If MyDT.Rows(i).Item("acvOutlayCode") & "" <> "" Then
-                    ' The same prefix match is used for outlay codes, at levels 1 to 99.
-                    Sql = " Select oulOutlayName From codOutlayCode Where codCodeVer=@OutlayYear And @OutlayCode  Like oulOutlayCode + '%' " _
-                        & " And (oulLevel >= 1) AND (ISNULL(oulLevelEnd, oulLevel) <= 99) "
-                    LookupCmd = New SqlCommand(Sql, Cn)
-                    LookupCmd.Parameters.AddWithValue("@OutlayYear", MyDT.Rows(i).Item("acvOutlayYear"))
-                    LookupCmd.Parameters.AddWithValue("@OutlayCode", MyDT.Rows(i).Item("acvOutlayCode") & "")
-                    DT = ToolsFun.MsDbFun.GetDbTable(LookupCmd)
-                    For Index = 0 To DT.Rows.Count - 1
-                        ' The first outlay name starts a new line, so plan names and outlay names
-                        ' print on separate lines. Later names are joined with "—". If no plan
-                        ' name was found, the cell starts with a line break.
-                        If Index = 0 Then
-                            MyRow("AccSubject") &= vbCrLf
-                        Else
+                MyRow("DataYear") = MyDT.Rows(i).Item("acmYear")
+                MyRow("acmWordNum") = MyDT.Rows(i).Item("acmWordNum")
+                MyRow("Memo") = MyDT.Rows(i).Item("acvMemo")
+                MyRow("PayName") = MyDT.Rows(i).Item("acmPayName")
+                ' If both dates are empty, the cell is empty. Otherwise start and end are stacked with
+                ' a "|" line between them, e.g. "112/1/5", "|", "112/12/31". Concatenating with ""
+                ' turns DBNull into an empty string.
+                MyRow("ContractDate") = IIf(MyDT.Rows(i).Item("acmProdCaseSDate") & "" = "" And MyDT.Rows(i).Item("acmProdCaseEDate") & "" = "", "", MyDT.Rows(i).Item("acmProdCaseSDate") & vbCrLf & "|" & vbCrLf & MyDT.Rows(i).Item("acmProdCaseEDate"))
+                MyRow("Reason") = MyDT.Rows(i).Item("acmReason")
+
+
+                ' Code names are looked up only for detail rows; subtotal rows keep their label in
+                ' Memo.
+                If MyDT.Rows(i).Item("AutoCnt") = 0 Then
+                    Dim DT As DataTable
+                    Dim Index As Integer
+                    Dim LookupCmd As SqlCommand
+                    If MyDT.Rows(i).Item("acvPlanCode") & "" <> "" Then
+                        ' The LIKE runs backwards: it finds every plan code that is a prefix of the
+                        ' row's code. A code and its parents at levels 3 to 4 all match, e.g. "AB" and
+                        ' "ABCD" for "ABCD", and their names are joined with "—". Code tables are
+                        ' versioned by outlay year.
+                        Sql = " Select plnPlanName From codPlanCode Where codCodeVer=@OutlayYear And @PlanCode  Like plnPlanCode + '%' " _
+                                                & " And (plnLevel >= 3 AND plnLevel <= 4 )  "
+                        LookupCmd = New SqlCommand(Sql, Cn)
+                        LookupCmd.Parameters.AddWithValue("@OutlayYear", MyDT.Rows(i).Item("acvOutlayYear"))
+                        LookupCmd.Parameters.AddWithValue("@PlanCode", MyDT.Rows(i).Item("acvPlanCode") & "")
+                        DT = ToolsFun.MsDbFun.GetDbTable(LookupCmd)
+
+                        For Index = 0 To DT.Rows.Count - 1
                             If MyRow("AccSubject") & "" <> "" Then
                                 MyRow("AccSubject") &= "—"
                             End If
-                        End If
-                        MyRow("AccSubject") &= DT.Rows(Index).Item(0)
-                    Next
+                            MyRow("AccSubject") &= DT.Rows(Index).Item(0)
+                        Next
+                    End If
+                    If MyDT.Rows(i).Item("acvOutlayCode") & "" <> "" Then
+                        ' The same prefix match is used for outlay codes, at levels 1 to 99.
+                        Sql = " Select oulOutlayName From codOutlayCode Where codCodeVer=@OutlayYear And @OutlayCode  Like oulOutlayCode + '%' " _
+                            & " And (oulLevel >= 1) AND (ISNULL(oulLevelEnd, oulLevel) <= 99) "
+                        LookupCmd = New SqlCommand(Sql, Cn)
+                        LookupCmd.Parameters.AddWithValue("@OutlayYear", MyDT.Rows(i).Item("acvOutlayYear"))
+                        LookupCmd.Parameters.AddWithValue("@OutlayCode", MyDT.Rows(i).Item("acvOutlayCode") & "")
+                        DT = ToolsFun.MsDbFun.GetDbTable(LookupCmd)
+                        For Index = 0 To DT.Rows.Count - 1
+                            ' The first outlay name starts a new line, so plan names and outlay names
+                            ' print on separate lines. Later names are joined with "—". If no plan
+                            ' name was found, the cell starts with a line break.
+                            If Index = 0 Then
+                                MyRow("AccSubject") &= vbCrLf
+                            Else
+                                If MyRow("AccSubject") & "" <> "" Then
+                                    MyRow("AccSubject") &= "—"
+                                End If
+                            End If
+                            MyRow("AccSubject") &= DT.Rows(Index).Item(0)
+                        Next
+                    End If
                 End If
+
+                ' Released payable and reserve go to ShouldPay and ShouldKeep. Unreleased payable and
+                ' reserve go to UnPaid and UnKeep.
+                MyRow("ShouldPay") = MyDT.Rows(i).Item("國庫已撥應付數")
+                MyRow("ShouldKeep") = MyDT.Rows(i).Item("國庫已撥保留數")
+                MyRow("UnPaid") = MyDT.Rows(i).Item("國庫未撥應付數")
+                MyRow("UnKeep") = MyDT.Rows(i).Item("國庫未撥保留數")
+
+                MyRow("TotalPay") = 0
+                ' Val of an empty string is 0, so a missing amount adds nothing. For example, 1200 and
+                ' 300 give 1500.
+                MyRow("TotalKeep") = Val(MyRow("ShouldKeep") & "") + Val(MyRow("UnKeep") & "")
+                OurDT.Rows.Add(MyRow)
+            Next
+
+            ' With no data, the table still gets one row holding only the title, so the report prints
+            ' its heading.
+            If OurDT.Rows.Count = 0 Then
+                Dim MyRow As DataRow = OurDT.NewRow()
+                MyRow("DataDate") = SysOrgName & WNumToCNum(parAcmYear) & "年度暨以前年度歲出保留申請表"
+                OurDT.Rows.Add(MyRow)
             End If
-
-            ' Released payable and reserve go to ShouldPay and ShouldKeep. Unreleased payable and
-            ' reserve go to UnPaid and UnKeep.
-            MyRow("ShouldPay") = MyDT.Rows(i).Item("國庫已撥應付數")
-            MyRow("ShouldKeep") = MyDT.Rows(i).Item("國庫已撥保留數")
-            MyRow("UnPaid") = MyDT.Rows(i).Item("國庫未撥應付數")
-            MyRow("UnKeep") = MyDT.Rows(i).Item("國庫未撥保留數")
-
-            MyRow("TotalPay") = 0
-            ' Val of an empty string is 0, so a missing amount adds nothing. For example, 1200 and
-            ' 300 give 1500.
-            MyRow("TotalKeep") = Val(MyRow("ShouldKeep") & "") + Val(MyRow("UnKeep") & "")
-            OurDT.Rows.Add(MyRow)
-        Next
-
-        ' With no data, the table still gets one row holding only the title, so the report prints
-        ' its heading.
-        If OurDT.Rows.Count = 0 Then
-            Dim MyRow As DataRow = OurDT.NewRow()
-            MyRow("DataDate") = SysOrgName & WNumToCNum(parAcmYear) & "年度暨以前年度歲出保留申請表"
-            OurDT.Rows.Add(MyRow)
-        End If
-        Return OurDT
+            Return OurDT
+        Finally
+            ToolsFun.MsDbFun.CloseConn(Cn)
+        End Try
     End Function
 
 
@@ -172,7 +176,9 @@ Public Class ReportsClass
         If parAcmYear <= 0 Then
             parAcmYear = ToolsFun.WebDateFun.GetWorkCYear
         End If
-        ' A connection passed in is used as given; otherwise a new one is opened here.
+        ' A connection passed in is used as given; otherwise a new one is opened here and closed
+        ' once the query has run.
+        Dim blnOwnCn As Boolean = parCn Is Nothing
         If parCn Is Nothing Then
             parCn = ToolsFun.MsDbFun.NewConn
             parCn.Open()
@@ -261,20 +267,9 @@ Public Class ReportsClass
             .CommandText += " And ( (CASE WHEN ISNULL(acvPrePayFlag,'0') ='1' Or acvMoney_Kind >11  THEN MyDS.acvMoney Else 0 END) <> 0 " & vbCrLf
             .CommandText += " Or (CASE WHEN acvMoney_Kind < 10   THEN MyDS.acvMoney Else 0 END) <>0 ) " & vbCrLf
 
-            .CommandText += " Group by Myds.acmYear , Myds.acvOutlayYear, Myds.acvAccKind, Myds.acmNo, IsNull(myds.AcmNo1,0) --, Myds.acvNo , Myds.acvNo1 " & vbCrLf
-
-            ' ROLLUP yields a row for every prefix of the GROUP BY list. HAVING keeps detail rows,
-            ' where acmNo1 is not rolled up, and every level where acmNo is rolled up: account
-            ' kind subtotals, outlay year totals and the per-year total. It drops the level with
-            ' acmNo present but acmNo1 rolled up, and the grand total over all acmYear values.
-            .CommandText += " With ROLLUP Having (Grouping( myds. acmno)=1 or grouping(IsNull(myds.AcmNo1,0))=0) and grouping(Myds.acmyear)=0  " & vbCrLf
-
-
-            ' Everything appended from here follows the HAVING clause, so each condition becomes
-            ' part of HAVING and is tested on grouped rows. For outlay year, rollup levels above
-            ' it hold NULL there and drop out.
+            ' These filters read columns that are not grouped, so they go before the grouping.
             If parBgtDepCode <> Nothing Then
-                .CommandText += " And IsNull(IsNull(M2.acmBgtUnitNo, M2.acmWorkUnitNo), IsNull(M.acmBgtUnitNo, acmWorkUnitNo))=@parBgtDepCode "
+                .CommandText += " And IsNull(IsNull(M2.acmBgtUnitNo, M2.acmWorkUnitNo), IsNull(M.acmBgtUnitNo, M.acmWorkUnitNo))=@parBgtDepCode "
             End If
 
             If parWorkDepCode <> Nothing Then
@@ -284,6 +279,19 @@ Public Class ReportsClass
             If parOulCode <> Nothing Then
                 .CommandText += " And MyDS.acvOutlayCode like @parOulCode +'%' "
             End If
+
+            .CommandText += " Group by Myds.acmYear , Myds.acvOutlayYear, Myds.acvAccKind, Myds.acmNo, IsNull(myds.AcmNo1,0) --, Myds.acvNo , Myds.acvNo1 " & vbCrLf
+
+            ' ROLLUP yields a row for every prefix of the GROUP BY list. HAVING keeps detail rows,
+            ' where acmNo1 is not rolled up, and every level where acmNo is rolled up: account
+            ' kind subtotals, outlay year totals and the per-year total. It drops the level with
+            ' acmNo present but acmNo1 rolled up, and the grand total over all acmYear values.
+            .CommandText += " With ROLLUP Having (Grouping( myds. acmno)=1 or grouping(IsNull(myds.AcmNo1,0))=0) and grouping(Myds.acmyear)=0  " & vbCrLf
+
+
+            ' Everything appended from here follows the HAVING clause, so the condition becomes
+            ' part of HAVING and is tested on grouped rows. For outlay year, rollup levels above
+            ' it hold NULL there and drop out.
             If parOulYear > 0 Then
                 .CommandText += " And MyDS.acvOutlayYear =@parOulYear "
             End If
@@ -309,6 +317,7 @@ Public Class ReportsClass
         End With
 
         DT = ToolsFun.MsDbFun.GetDbTable(MyCmd)
+        If blnOwnCn Then ToolsFun.MsDbFun.CloseConn(parCn)
 
         Return DT
     End Function
@@ -322,101 +331,105 @@ Public Class ReportsClass
 
         Dim Cn As SqlConnection = ToolsFun.MsDbFun.NewConn
         Cn.Open()
-        Dim Sql = ""
+        Try
+            Dim Sql = ""
 
-        Dim MyDT As DataTable = GetPayDetailRpt09DTV1(parAcmYear, , parBDate, parEDate, , 0, , Cn)
-        Dim OurDT As New DataTable
-        OurDT.Columns.Add("acmWordNum")
-        OurDT.Columns.Add("DataDate")
-        OurDT.Columns.Add("DataNo")
-        OurDT.Columns.Add("DataYear")
-        OurDT.Columns.Add("Memo")
-        OurDT.Columns.Add("PayName")
-        OurDT.Columns.Add("ContractDate")
-        OurDT.Columns.Add("Reason")
-        OurDT.Columns.Add("AccSubject")
-        OurDT.Columns.Add("ShouldPay")
-        OurDT.Columns.Add("ShouldKeep")
-        OurDT.Columns.Add("UnPaid")
-        OurDT.Columns.Add("UnKeep")
-        OurDT.Columns.Add("TotalPay")
-        OurDT.Columns.Add("TotalKeep")
+            Dim MyDT As DataTable = GetPayDetailRpt09DTV1(parAcmYear, , parBDate, parEDate, , 0, , Cn)
+            Dim OurDT As New DataTable
+            OurDT.Columns.Add("acmWordNum")
+            OurDT.Columns.Add("DataDate")
+            OurDT.Columns.Add("DataNo")
+            OurDT.Columns.Add("DataYear")
+            OurDT.Columns.Add("Memo")
+            OurDT.Columns.Add("PayName")
+            OurDT.Columns.Add("ContractDate")
+            OurDT.Columns.Add("Reason")
+            OurDT.Columns.Add("AccSubject")
+            OurDT.Columns.Add("ShouldPay")
+            OurDT.Columns.Add("ShouldKeep")
+            OurDT.Columns.Add("UnPaid")
+            OurDT.Columns.Add("UnKeep")
+            OurDT.Columns.Add("TotalPay")
+            OurDT.Columns.Add("TotalKeep")
 
-        Dim SysOrgName As String = GetSysOrgName()
-        For i = 0 To MyDT.Rows.Count - 1
-            Dim MyRow As DataRow = OurDT.NewRow()
-            MyRow("DataDate") = SysOrgName & WNumToCNum(MyDT.Rows(i).Item("acmYear")) & "年度暨以前年度歲出保留申請表"
-            ' As in ShowRpt09, Idx carries over between iterations and numbers only detail rows.
-            Dim Idx As Integer
-            If MyDT.Rows(i).Item("AutoCnt") = "0" Then
-                Idx += 1
-                MyRow("DataNo") = Idx
-            Else
-                MyRow("DataNo") = ""
-            End If
-            MyRow("DataYear") = MyDT.Rows(i).Item("acmYear")
-            MyRow("acmWordNum") = MyDT.Rows(i).Item("acmWordNum")
-            MyRow("Memo") = MyDT.Rows(i).Item("acvMemo")
-            MyRow("PayName") = MyDT.Rows(i).Item("acmPayName")
-            MyRow("ContractDate") = IIf(MyDT.Rows(i).Item("acmProdCaseSDate") & "" = "" And MyDT.Rows(i).Item("acmProdCaseEDate") & "" = "", "", MyDT.Rows(i).Item("acmProdCaseSDate") & vbCrLf & "|" & vbCrLf & MyDT.Rows(i).Item("acmProdCaseEDate"))
-            MyRow("Reason") = MyDT.Rows(i).Item("acmReason")
-
-
-            If MyDT.Rows(i).Item("AutoCnt") = 0 Then
-                Dim DT As DataTable
-                Dim Index As Integer
-                Dim LookupCmd As SqlCommand
-                If MyDT.Rows(i).Item("acvPlanCode") & "" <> "" Then
-                    Sql = " Select plnPlanName From codPlanCode Where codCodeVer=@OutlayYear And @PlanCode  Like plnPlanCode + '%' " _
-                                            & " And (plnLevel >= 3 AND plnLevel <= 4 )  "
-                    LookupCmd = New SqlCommand(Sql, Cn)
-                    LookupCmd.Parameters.AddWithValue("@OutlayYear", MyDT.Rows(i).Item("acvOutlayYear"))
-                    LookupCmd.Parameters.AddWithValue("@PlanCode", MyDT.Rows(i).Item("acvPlanCode") & "")
-                    DT = ToolsFun.MsDbFun.GetDbTable(LookupCmd)
-
-                    For Index = 0 To DT.Rows.Count - 1
-                        If MyRow("AccSubject") & "" <> "" Then
-                            MyRow("AccSubject") &= "—"
-                        End If
-                        MyRow("AccSubject") &= DT.Rows(Index).Item(0)
-                    Next
+            Dim SysOrgName As String = GetSysOrgName()
+            For i = 0 To MyDT.Rows.Count - 1
+                Dim MyRow As DataRow = OurDT.NewRow()
+                MyRow("DataDate") = SysOrgName & WNumToCNum(MyDT.Rows(i).Item("acmYear")) & "年度暨以前年度歲出保留申請表"
+                ' As in ShowRpt09, Idx carries over between iterations and numbers only detail rows.
+                Dim Idx As Integer
+                If MyDT.Rows(i).Item("AutoCnt") = "0" Then
+                    Idx += 1
+                    MyRow("DataNo") = Idx
+                Else
+                    MyRow("DataNo") = ""
                 End If
-                If MyDT.Rows(i).Item("acvOutlayCode") & "" <> "" Then
-                    Sql = " Select oulOutlayName From codOutlayCode Where codCodeVer=@OutlayYear And @OutlayCode  Like oulOutlayCode + '%' " _
-                        & " And (oulLevel >= 1) AND (ISNULL(oulLevelEnd, oulLevel) <= 99) "
-                    LookupCmd = New SqlCommand(Sql, Cn)
-                    LookupCmd.Parameters.AddWithValue("@OutlayYear", MyDT.Rows(i).Item("acvOutlayYear"))
-                    LookupCmd.Parameters.AddWithValue("@OutlayCode", MyDT.Rows(i).Item("acvOutlayCode") & "")
-                    DT = ToolsFun.MsDbFun.GetDbTable(LookupCmd)
-                    For Index = 0 To DT.Rows.Count - 1
-                        If Index = 0 Then
-                            MyRow("AccSubject") &= vbCrLf
-                        Else
+                MyRow("DataYear") = MyDT.Rows(i).Item("acmYear")
+                MyRow("acmWordNum") = MyDT.Rows(i).Item("acmWordNum")
+                MyRow("Memo") = MyDT.Rows(i).Item("acvMemo")
+                MyRow("PayName") = MyDT.Rows(i).Item("acmPayName")
+                MyRow("ContractDate") = IIf(MyDT.Rows(i).Item("acmProdCaseSDate") & "" = "" And MyDT.Rows(i).Item("acmProdCaseEDate") & "" = "", "", MyDT.Rows(i).Item("acmProdCaseSDate") & vbCrLf & "|" & vbCrLf & MyDT.Rows(i).Item("acmProdCaseEDate"))
+                MyRow("Reason") = MyDT.Rows(i).Item("acmReason")
+
+
+                If MyDT.Rows(i).Item("AutoCnt") = 0 Then
+                    Dim DT As DataTable
+                    Dim Index As Integer
+                    Dim LookupCmd As SqlCommand
+                    If MyDT.Rows(i).Item("acvPlanCode") & "" <> "" Then
+                        Sql = " Select plnPlanName From codPlanCode Where codCodeVer=@OutlayYear And @PlanCode  Like plnPlanCode + '%' " _
+                                                & " And (plnLevel >= 3 AND plnLevel <= 4 )  "
+                        LookupCmd = New SqlCommand(Sql, Cn)
+                        LookupCmd.Parameters.AddWithValue("@OutlayYear", MyDT.Rows(i).Item("acvOutlayYear"))
+                        LookupCmd.Parameters.AddWithValue("@PlanCode", MyDT.Rows(i).Item("acvPlanCode") & "")
+                        DT = ToolsFun.MsDbFun.GetDbTable(LookupCmd)
+
+                        For Index = 0 To DT.Rows.Count - 1
                             If MyRow("AccSubject") & "" <> "" Then
                                 MyRow("AccSubject") &= "—"
                             End If
-                        End If
-                        MyRow("AccSubject") &= DT.Rows(Index).Item(0)
-                    Next
+                            MyRow("AccSubject") &= DT.Rows(Index).Item(0)
+                        Next
+                    End If
+                    If MyDT.Rows(i).Item("acvOutlayCode") & "" <> "" Then
+                        Sql = " Select oulOutlayName From codOutlayCode Where codCodeVer=@OutlayYear And @OutlayCode  Like oulOutlayCode + '%' " _
+                            & " And (oulLevel >= 1) AND (ISNULL(oulLevelEnd, oulLevel) <= 99) "
+                        LookupCmd = New SqlCommand(Sql, Cn)
+                        LookupCmd.Parameters.AddWithValue("@OutlayYear", MyDT.Rows(i).Item("acvOutlayYear"))
+                        LookupCmd.Parameters.AddWithValue("@OutlayCode", MyDT.Rows(i).Item("acvOutlayCode") & "")
+                        DT = ToolsFun.MsDbFun.GetDbTable(LookupCmd)
+                        For Index = 0 To DT.Rows.Count - 1
+                            If Index = 0 Then
+                                MyRow("AccSubject") &= vbCrLf
+                            Else
+                                If MyRow("AccSubject") & "" <> "" Then
+                                    MyRow("AccSubject") &= "—"
+                                End If
+                            End If
+                            MyRow("AccSubject") &= DT.Rows(Index).Item(0)
+                        Next
+                    End If
                 End If
+
+                MyRow("ShouldPay") = MyDT.Rows(i).Item("國庫已撥應付數")
+                MyRow("ShouldKeep") = MyDT.Rows(i).Item("國庫已撥保留數")
+                MyRow("UnPaid") = MyDT.Rows(i).Item("國庫未撥應付數")
+                MyRow("UnKeep") = MyDT.Rows(i).Item("國庫未撥保留數")
+
+                MyRow("TotalPay") = 0
+                MyRow("TotalKeep") = Val(MyRow("ShouldKeep") & "") + Val(MyRow("UnKeep") & "")
+                OurDT.Rows.Add(MyRow)
+            Next
+
+            If OurDT.Rows.Count = 0 Then
+                Dim MyRow As DataRow = OurDT.NewRow()
+                MyRow("DataDate") = SysOrgName & WNumToCNum(parAcmYear) & "年度暨以前年度歲出保留申請表"
+                OurDT.Rows.Add(MyRow)
             End If
-
-            MyRow("ShouldPay") = MyDT.Rows(i).Item("國庫已撥應付數")
-            MyRow("ShouldKeep") = MyDT.Rows(i).Item("國庫已撥保留數")
-            MyRow("UnPaid") = MyDT.Rows(i).Item("國庫未撥應付數")
-            MyRow("UnKeep") = MyDT.Rows(i).Item("國庫未撥保留數")
-
-            MyRow("TotalPay") = 0
-            MyRow("TotalKeep") = Val(MyRow("ShouldKeep") & "") + Val(MyRow("UnKeep") & "")
-            OurDT.Rows.Add(MyRow)
-        Next
-
-        If OurDT.Rows.Count = 0 Then
-            Dim MyRow As DataRow = OurDT.NewRow()
-            MyRow("DataDate") = SysOrgName & WNumToCNum(parAcmYear) & "年度暨以前年度歲出保留申請表"
-            OurDT.Rows.Add(MyRow)
-        End If
-        Return OurDT
+            Return OurDT
+        Finally
+            ToolsFun.MsDbFun.CloseConn(Cn)
+        End Try
     End Function
 
     ''' <summary>
@@ -565,7 +578,7 @@ Public Class ReportsClass
             .Append(" Left Join actMainProd MP On MP.acmYear =DS.acmYear And MP.acmNo=DS.acmNo And MP.acmNo1=DS.acmNo1 " & vbCrLf)
             .Append(" LEFT JOIN actExtraDtl ED ON ED.acmYear=DS.acmYear AND ED.acmNo=DS.acmNo AND ED.acvNo=DS.acvNo " & vbCrLf)
             .Append("  AND ED.acmNo1=DS.acmNo1 AND ED.acvNo1=DS.acvNo1 " & vbCrLf)
-            .Append("  AND ED.acmNo2=DS.acmNo2 AND ED.acvNo=DS.acvNo2 " & vbCrLf)
+            .Append("  AND ED.acmNo2=DS.acmNo2 AND ED.acvNo2=DS.acvNo2 " & vbCrLf)
             .Append("  AND ED.acpPayYear=DS.acpPayYear AND ED.acpPayNo=DS.acpPayNo AND ED.acvSubNo=DS.acvSubNo " & vbCrLf)
             .Append("  AND ED.acpPayNo1=DS.acpPayNo1 AND ED.acvSubNo1=DS.acvSubNo1 " & vbCrLf)
             ' 1=1 lets each optional filter below start with And.
