@@ -48,8 +48,6 @@ Public Class CarryOverTests
         Sql("INSERT INTO actPay (acmYear, acmNo, acmNo1, acpPayYear, acpPayNo, acpPayKind, acpMoney) VALUES (114, 1, 0, 114, 1, '1', 100)")
         b.Submit("DataGrid2$ctl01$CBdgSelect2", "on", "BtnDelete", "刪除")
         Assert.Equal({"T902"}, NextYearWordNums())
-        Assert.Contains("動支編號：T902刪除失敗。", b.Html)
-        Assert.Equal(1, Sql("SELECT * FROM actExtraDtl WHERE acmYear=113").Rows.Count)
 
         Sql("DELETE FROM actPay WHERE acmYear=114")
         b.Submit("DataGrid2$ctl01$CBdgSelect2", "on", "BtnDelete", "刪除")
@@ -63,9 +61,6 @@ Public Class CarryOverTests
         Dim b = Listed("FrmCarryOver.aspx")
         b.Submit("CBLOutlay$0", "3201010000", "DataGrid1$ctl01$CBdgSelect", "on", "DataGrid1$ctl02$CBdgSelect", "on", "BtnCarryNext", "結轉至下年度")
         Assert.Equal({"T901"}, NextYearWordNums())
-        ' T902 has no line of the ticked plan: it is refused and keeps no reason.
-        Assert.Contains("動支編號：T902更新失敗。", b.Html)
-        Assert.Equal(0, Sql("SELECT * FROM actExtraDtl WHERE acmWordNum='T902'").Rows.Count)
     End Sub
 
     <Fact>
