@@ -113,9 +113,8 @@ Partial Class FrmCarryFun
         Dim intAcm_No1, intAcv_No1, intAcm_No2, intAcv_No2 As Integer
         Dim intAcpPay_Year, intAcpPay_No As Integer
         Dim intAcv_SubNo As Integer
-        Dim strAcvPlanCode, strAcvOutlayCode, intAcvOutlayYear, strAcvBgtSourceCode As String
+        Dim strAcvPlanCode, strAcvOutlayCode, strAcvOutlayYear, strAcvBgtSourceCode As String
         Dim strAcvAccKind, strAcvBizCode As String
-        Dim strCmdText As String
         Dim objPayConn As SqlClient.SqlConnection
         Dim objSqlCmd As SqlClient.SqlCommand
         Dim objSqlTran As SqlClient.SqlTransaction
@@ -200,7 +199,7 @@ Partial Class FrmCarryFun
 
                     lbl = dgItem.FindControl("LBdgAcvOutlayYear")
                     If Not lbl Is Nothing Then
-                        intAcvOutlayYear = Replace(lbl.Text, "&nbsp;", "")
+                        strAcvOutlayYear = Replace(lbl.Text, "&nbsp;", "")
                     End If
                     lbl = dgItem.FindControl("LBdgAcvBgtSourceCode")
                     If Not lbl Is Nothing Then
@@ -289,12 +288,12 @@ Partial Class FrmCarryFun
                                     ' Only positive amounts produce lines. Type 1 carries the
                                     ' remainder and type 2 carries the reserve.
                                     If dblTotalMoneyUnPaidAct > 0 Then
-                                        DB.BaseSql.DAT.BasePayMDL.InsertActPayVisaData(intAcm_Year, intAcm_No, intDefYear, intResPayNo1, intAcv_No, intAcm_No1, intAcv_No1, intAcm_No2, intAcv_No2, 1, intAcm_No_Prv, strAcvPlanCode, intAcvOutlayYear, strAcvOutlayCode, strAcvBgtSourceCode, strAcvAccKind, strAcvBizCode, "0", 0, 0, Nothing, "保留調整數結轉", Nothing, Nothing, dblTotalMoneyUnPaidAct, Nothing, Nothing, Nothing, Nothing, Nothing, 0, 0, Nothing, objSqlCmd, objSqlTran, objPayConn, Nothing, Nothing, Nothing, Nothing, Nothing)
+                                        DB.BaseSql.DAT.BasePayMDL.InsertActPayVisaData(intAcm_Year, intAcm_No, intDefYear, intResPayNo1, intAcv_No, intAcm_No1, intAcv_No1, intAcm_No2, intAcv_No2, 1, intAcm_No_Prv, strAcvPlanCode, strAcvOutlayYear, strAcvOutlayCode, strAcvBgtSourceCode, strAcvAccKind, strAcvBizCode, "0", 0, 0, Nothing, "保留調整數結轉", Nothing, Nothing, dblTotalMoneyUnPaidAct, Nothing, Nothing, Nothing, Nothing, Nothing, 0, 0, Nothing, objSqlCmd, objSqlTran, objPayConn, Nothing, Nothing, Nothing, Nothing, Nothing)
                                     End If
                                     If dblDefMoney > 0 Then
                                         ' The reserve is passed negated in one argument and
                                         ' positive in another.
-                                        DB.BaseSql.DAT.BasePayMDL.InsertActPayVisaData(intAcm_Year, intAcm_No, intDefYear, intResPayNo1, intAcv_No, intAcm_No1, intAcv_No1, intAcm_No2, intAcv_No2, 2, intAcm_No_Prv, strAcvPlanCode, intAcvOutlayYear, strAcvOutlayCode, strAcvBgtSourceCode, strAcvAccKind, strAcvBizCode, "0", 0, dblDefMoney * -1, Nothing, "保留數準備結轉", Nothing, Nothing, dblDefMoney, Nothing, Nothing, Nothing, Nothing, Nothing, 0, 0, Nothing, objSqlCmd, objSqlTran, objPayConn, Nothing, Nothing, Nothing, Nothing, Nothing)
+                                        DB.BaseSql.DAT.BasePayMDL.InsertActPayVisaData(intAcm_Year, intAcm_No, intDefYear, intResPayNo1, intAcv_No, intAcm_No1, intAcv_No1, intAcm_No2, intAcv_No2, 2, intAcm_No_Prv, strAcvPlanCode, strAcvOutlayYear, strAcvOutlayCode, strAcvBgtSourceCode, strAcvAccKind, strAcvBizCode, "0", 0, dblDefMoney * -1, Nothing, "保留數準備結轉", Nothing, Nothing, dblDefMoney, Nothing, Nothing, Nothing, Nothing, Nothing, 0, 0, Nothing, objSqlCmd, objSqlTran, objPayConn, Nothing, Nothing, Nothing, Nothing, Nothing)
                                     End If
                                     Dim strCarryWordNum As String = ObjCtrlTool.GetCtrlVal(DataGrid1.Items(i), "LBdgAcmWordNum")
                                     ' The carry-over reason is saved only when a pay record was

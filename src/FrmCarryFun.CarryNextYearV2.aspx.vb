@@ -64,7 +64,6 @@ Partial Public Class FrmCarryFun
                 If i = 0 Then
                     strSelectWordNum = ObjCtrlTool.GetCtrlVal(DataGrid1.Items(i), "LBdgAcmWordNum")
                     strSelectCheckd = IIf(CBSelect.Checked, "1", "0")
-                    Dim strReason As String = Trim(CType(DataGrid1.Items(i).FindControl("TBReason"), TextBox).Text)
                 End If
                 '檢查部分，其他部分再說。
                 If strSelectCheckd = "1" AndAlso strSelectWordNum = ObjCtrlTool.GetCtrlVal(DataGrid1.Items(i), "LBdgAcmWordNum") Then
@@ -161,10 +160,10 @@ Partial Public Class FrmCarryFun
                     Dim dblPayableMoney As Double = 0
                     Dim dblUnPaidTotal As Double
                     '
-                    dblUnPaidTotal = Val(Replace(CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(i), "LBdgTotalMoneyUnPaid"), String), ",", ""))
-                    dblAdjustMoney = Val(Replace(CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(i), "TBdgAdjustMoney"), String), ",", ""))
-                    dblReserveMoney = Val(Replace(CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(i), "TBdgReserveMoney"), String), ",", ""))
-                    dblPayableMoney = Val(Replace(CType(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(i), "TBdgPayableMoney"), String), ",", ""))
+                    dblUnPaidTotal = Val(Replace(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(i), "LBdgTotalMoneyUnPaid"), ",", ""))
+                    dblAdjustMoney = Val(Replace(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(i), "TBdgAdjustMoney"), ",", ""))
+                    dblReserveMoney = Val(Replace(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(i), "TBdgReserveMoney"), ",", ""))
+                    dblPayableMoney = Val(Replace(ObjCtrlTool.GetCtrlVal(DataGrid1.Items(i), "TBdgPayableMoney"), ",", ""))
                     ' Each amount must be zero or more, and together they must not exceed the
                     ' unpaid balance. Example: unpaid 1000 with payable 400, reserve 500 and
                     ' adjust 200 gives 1100, so the row is rejected.

@@ -15,13 +15,13 @@ Partial Public Class FrmCarryFun
     ''' </summary>
     Private Sub CarryNextYearMethodV3()
         Dim A, result As Integer
-        Dim strResult, strOutlayCodes As String
+        Dim strResult As String
         ' These values live outside the loop. A row whose label is missing keeps the value read
         ' for an earlier row. intActNoOri is the top document's number on the split path and the
         ' row's own number otherwise.
-        Dim intActYear, intActNo, intActNoPrv, intAcvNo, intAcvNo1, intAcmNo, intAcmNo1, intAcmNo2, intAcvNo2, intAcpPayYear, intAcpPayNo, intAcvSubNo, intActNoOri As Integer
+        Dim intActYear, intActNo, intActNoPrv, intAcvNo, intAcvNo1, intAcmNo1, intAcmNo2, intAcvNo2, intAcpPayYear, intAcpPayNo, intAcvSubNo, intActNoOri As Integer
         Dim strBgtDepCode, strBgtDepCodeScope, strPlanCode, strOutlayCode, strOutlayYear, strBgtSourceCode, strAccKind, strBizCode As String
-        Dim intReportPayNo, intReportPayNo1 As Integer
+        Dim intResPayNo, intResPayNo1 As Integer
         Dim con As SqlConnection
         Dim command As SqlCommand
         Dim trans As SqlTransaction
@@ -42,23 +42,17 @@ Partial Public Class FrmCarryFun
             For A = 0 To DataGrid1.Items.Count - 1
                 With DataGrid1.Items(A)
                     Dim objlb As Label
-                    Dim objcbt As CheckBox
                     Dim objcb As CheckBox
-                    objcbt = CType(.FindControl("CBDel"), CheckBox)
                     objcb = CType(.FindControl("CBdgSelect"), CheckBox)
                     If A = 0 Then
-                        strSameWordNum = CType(MyWebTools.ObjCtrlTool.GetCtrlVal(DataGrid1.Items(A), "LBdgAcmWordNum"), String)
+                        strSameWordNum = MyWebTools.ObjCtrlTool.GetCtrlVal(DataGrid1.Items(A), "LBdgAcmWordNum")
                         strCheck = IIf(objcb.Checked = True, "1", "0")
-                        Dim strReason As String
-                        strReason = Trim(CType(DataGrid1.Items(A).FindControl("TBReason"), TextBox).Text)
                     End If
                     ' Only a row with a visible checkbox starts a new group state. Rows with
                     ' hidden checkboxes keep the state set here.
                     If objcb.Visible = True Then
                         strCheck = IIf(objcb.Checked = True, "1", "0")
-                        Dim strReason As String
-                        strReason = Trim(CType(DataGrid1.Items(A).FindControl("TBReason"), TextBox).Text)
-                        strSameWordNum = CType(MyWebTools.ObjCtrlTool.GetCtrlVal(DataGrid1.Items(A), "LBdgAcmWordNum"), String)
+                        strSameWordNum = MyWebTools.ObjCtrlTool.GetCtrlVal(DataGrid1.Items(A), "LBdgAcmWordNum")
                     End If
                     ' VB binds And tighter than Or, so this means (visible and checked) or (hidden
                     ' and strCheck = "1"). A row with a hidden checkbox follows the choice made on
@@ -137,11 +131,11 @@ Partial Public Class FrmCarryFun
                         End If
                         objlb = CType(.FindControl("LBdgResPayNo"), Label)
                         If Not objlb Is Nothing Then
-                            intReportPayNo = Val(objlb.Text)
+                            intResPayNo = Val(objlb.Text)
                         End If
                         objlb = CType(.FindControl("LBdgResPayNo1"), Label)
                         If Not objlb Is Nothing Then
-                            intReportPayNo1 = Val(objlb.Text)
+                            intResPayNo1 = Val(objlb.Text)
                         End If
                         objlb = CType(.FindControl("LBdgBgtDepCode"), Label)
                         If Not objlb Is Nothing Then
@@ -154,22 +148,20 @@ Partial Public Class FrmCarryFun
 
                         Dim blnExistFlag As Boolean = False
                         Dim blnPayNoExistFlag As Boolean = False
-                        ' These amounts are Doubles even though their names carry an int prefix.
-                        Dim intAcmMoney, intAcpReservedMoney, intAcpPayMoney, intPayableMoney, intActReservedBalanceMoney, intAcpUnpaidMoney As Double
+                        Dim dblAdjustMoney, dblAcpReservedMoney, dblAcpPayMoney, dblPayableMoney, dblAcpUnpaidMoney As Double
                         ' Thousands separators are stripped before Val, because Val stops at the
                         ' first comma ("1,200" would read as 1).
-                        intAcpUnpaidMoney = Val(Replace(CType(MyWebTools.ObjCtrlTool.GetCtrlVal(DataGrid1.Items(A), "LBdgTotalMoneyUnPaid"), String), ",", ""))
-                        intAcmMoney = Val(Replace(CType(MyWebTools.ObjCtrlTool.GetCtrlVal(DataGrid1.Items(A), "TBdgAdjustMoney"), String), ",", ""))
-                        intAcpReservedMoney = Val(Replace(CType(MyWebTools.ObjCtrlTool.GetCtrlVal(DataGrid1.Items(A), "TBdgReserveMoney"), String), ",", ""))
-                        intPayableMoney = Val(Replace(CType(MyWebTools.ObjCtrlTool.GetCtrlVal(DataGrid1.Items(A), "TBdgPayableMoney"), String), ",", ""))
-                        intActReservedBalanceMoney = Val(Replace(CType(MyWebTools.ObjCtrlTool.GetCtrlVal(DataGrid1.Items(A), "LBdgTotalMoneyUnPaid"), String), ",", ""))
-                        intAcpPayMoney = intActReservedBalanceMoney - intAcpReservedMoney - intAcmMoney
+                        dblAcpUnpaidMoney = Val(Replace(MyWebTools.ObjCtrlTool.GetCtrlVal(DataGrid1.Items(A), "LBdgTotalMoneyUnPaid"), ",", ""))
+                        dblAdjustMoney = Val(Replace(MyWebTools.ObjCtrlTool.GetCtrlVal(DataGrid1.Items(A), "TBdgAdjustMoney"), ",", ""))
+                        dblAcpReservedMoney = Val(Replace(MyWebTools.ObjCtrlTool.GetCtrlVal(DataGrid1.Items(A), "TBdgReserveMoney"), ",", ""))
+                        dblPayableMoney = Val(Replace(MyWebTools.ObjCtrlTool.GetCtrlVal(DataGrid1.Items(A), "TBdgPayableMoney"), ",", ""))
+                        dblAcpPayMoney = dblAcpUnpaidMoney - dblAcpReservedMoney - dblAdjustMoney
 
-                        strSameWordNum = CType(MyWebTools.ObjCtrlTool.GetCtrlVal(DataGrid1.Items(A), "LBdgAcmWordNum"), String)
+                        strSameWordNum = MyWebTools.ObjCtrlTool.GetCtrlVal(DataGrid1.Items(A), "LBdgAcmWordNum")
 
                         'CheckMehtod-1:檢查剩餘金額欄位是否等於三個欄位加總
                         ' The sum is rounded to cents so that amounts with decimals compare exactly.
-                        If Math.Round(intAcmMoney + intAcpReservedMoney + intPayableMoney, 2) <> intAcpUnpaidMoney Then
+                        If Math.Round(dblAdjustMoney + dblAcpReservedMoney + dblPayableMoney, 2) <> dblAcpUnpaidMoney Then
                             Dim ErrMsg As String = ""
                             ' A is zero-based, so adding 1 gives the row number the user sees.
                             ErrMsg &= " 第 " & 1 + A & " 項的保留數、歲出數及釋放金額的加總需等於剩餘金額。"
@@ -181,7 +173,7 @@ Partial Public Class FrmCarryFun
                             Exit Sub
                         Else
                             'CheckMehtod-2:檢查三個欄位是否有負數或超過剩餘數
-                            If intAcmMoney < 0 Or intAcpReservedMoney < 0 Or intPayableMoney < 0 Or Math.Round(intAcmMoney + intAcpReservedMoney + intPayableMoney, 2) > intAcpUnpaidMoney Then
+                            If dblAdjustMoney < 0 Or dblAcpReservedMoney < 0 Or dblPayableMoney < 0 Or Math.Round(dblAdjustMoney + dblAcpReservedMoney + dblPayableMoney, 2) > dblAcpUnpaidMoney Then
                                 If strResult <> "" Then strResult += vbCrLf
                                 strResult &= " 第 " & 1 + A & " 保留金額大於剩餘金額，或是輸入負數，故未存檔成功。"
                             Else
@@ -191,7 +183,7 @@ Partial Public Class FrmCarryFun
                                 If strFunFlag = "1" Or strFunFlag = "0" Then
                                     ' A row whose three amounts are all zero writes no payment
                                     ' records.
-                                    If intPayableMoney > 0 Or intAcpReservedMoney > 0 Or intAcmMoney > 0 Then
+                                    If dblPayableMoney > 0 Or dblAcpReservedMoney > 0 Or dblAdjustMoney > 0 Then
                                         For B As Integer = 0 To CBLOutlay.Items.Count - 1
                                             If CBLOutlay.Items(B).Selected = True Then
                                                 If Len(Trim(strOutlayYearEX)) > 0 Then
@@ -205,38 +197,38 @@ Partial Public Class FrmCarryFun
                                         ' sub-payment (ActPay1) is added under the existing pay
                                         ' number.
                                         If intAcpPayNo = 0 Then
-                                            Dim intReportPayNoTemp As Integer = intReportPayNo
+                                            Dim intResPayNoTemp As Integer = intResPayNo
                                             ' The pay number shown in the grid is reused when it
                                             ' is present; a new one is fetched only when it is
                                             ' zero.
-                                            If intReportPayNoTemp = 0 Then
-                                                intReportPayNoTemp = DB.BaseSql.DAT.BasePayVal.GetNewPayNoVal2(intActYear, intActNo, intDefYear, command, trans, con)
+                                            If intResPayNoTemp = 0 Then
+                                                intResPayNoTemp = DB.BaseSql.DAT.BasePayVal.GetNewPayNoVal2(intActYear, intActNo, intDefYear, command, trans, con)
                                             End If
 
-                                            Dim strAcmNoTop As String = ""
+                                            Dim strTopWordNum As String = ""
                                             Dim dt As System.Data.DataTable = DB.BaseSql.DAT.BasePayMDL.ActMainData(intActYear, intActNo, command, trans, con)
                                             If dt.Rows.Count > 0 Then
                                                 ' Appending "" turns a DBNull column into an empty
                                                 ' string, so the Length tests below are safe.
                                                 Dim strWordNum As String = dt.Rows(0).Item("acmWordNum") & ""
-                                                Dim strAcmNoTopSour As String = dt.Rows(0).Item("acmSourWordNum") & ""
-                                                strAcmNoTop = dt.Rows(0).Item("acmTopWordNum") & ""
-                                                If strAcmNoTopSour.Length > 0 Then
-                                                    If strAcmNoTopSour <> strWordNum Then
+                                                Dim strSourWordNum As String = dt.Rows(0).Item("acmSourWordNum") & ""
+                                                strTopWordNum = dt.Rows(0).Item("acmTopWordNum") & ""
+                                                If strSourWordNum.Length > 0 Then
+                                                    If strSourWordNum <> strWordNum Then
                                                         blnExistFlag = True
                                                     End If
                                                 End If
-                                                If strAcmNoTop.Length > 0 Then
-                                                    If strAcmNoTop <> strWordNum Then
+                                                If strTopWordNum.Length > 0 Then
+                                                    If strTopWordNum <> strWordNum Then
                                                         blnExistFlag = True
                                                     End If
                                                 End If
                                                 ' A source or top word number that differs from the
                                                 ' row's own word number marks a split transfer. The
                                                 ' payment then belongs to the top record, looked up
-                                                ' by strAcmNoTop.
+                                                ' by strTopWordNum.
                                                 If blnExistFlag = True Then
-                                                    Dim dtTemp As System.Data.DataTable = DB.BaseSql.DAT.BasePayMDL.ActMainData(intActYear, strAcmNoTop, command, trans, con)
+                                                    Dim dtTemp As System.Data.DataTable = DB.BaseSql.DAT.BasePayMDL.ActMainData(intActYear, strTopWordNum, command, trans, con)
                                                     If dtTemp.Rows.Count > 0 Then
                                                         intActNoOri = StrFun.atoi(dtTemp.Rows(0).Item("acmNo"))
                                                     End If
@@ -245,27 +237,27 @@ Partial Public Class FrmCarryFun
                                                     ' number is reused and nothing is recreated. A later
                                                     ' row of the same split therefore attaches its
                                                     ' sub-records to that payment.
-                                                    Dim dtPayNo As System.Data.DataTable = DB.BaseSql.DAT.BasePayMDL.CheckHaveActPayData(intActYear, strAcmNoTop, command, trans, con)
+                                                    Dim dtPayNo As System.Data.DataTable = DB.BaseSql.DAT.BasePayMDL.CheckHaveActPayData(intActYear, strTopWordNum, command, trans, con)
                                                     If dtPayNo.Rows.Count > 0 Then
                                                         blnPayNoExistFlag = True
-                                                        intReportPayNoTemp = StrFun.atoi(dtPayNo.Rows(0).Item("acpPayNo"))
+                                                        intResPayNoTemp = StrFun.atoi(dtPayNo.Rows(0).Item("acpPayNo"))
                                                     Else
                                                         ' The delete uses the same year, number and pay
                                                         ' number as the insert that follows. Keeping it
                                                         ' first stops a rerun from piling a second payment
                                                         ' record on top of the first.
-                                                        DB.BaseSql.DAT.BasePayMDL.DeleteActPayData(intActYear, intActNoOri, intDefYear, intReportPayNoTemp, strLoginUserName, command, trans, con)
+                                                        DB.BaseSql.DAT.BasePayMDL.DeleteActPayData(intActYear, intActNoOri, intDefYear, intResPayNoTemp, strLoginUserName, command, trans, con)
 
                                                         ' intActYear is a Minguo year; adding 1911 gives the
                                                         ' Gregorian year. The + is evaluated before &, so
                                                         ' 112 becomes "2023/12/31".
-                                                        DB.BaseSql.DAT.BasePayMDL.InsertActPayData(intActYear, intActNoOri, intDefYear, intReportPayNoTemp, 12, 31, intActYear + 1911 & "/12/31", "2", strBgtDepCode, intActYear + 1911 & "/12/31", strDefTeamNo, strLoginDepNo,
+                                                        DB.BaseSql.DAT.BasePayMDL.InsertActPayData(intActYear, intActNoOri, intDefYear, intResPayNoTemp, 12, 31, intActYear + 1911 & "/12/31", "2", strBgtDepCode, intActYear + 1911 & "/12/31", strDefTeamNo, strLoginDepNo,
                                                                                                    Nothing, strLoginUserName, Nothing, "結轉保留", Nothing, Nothing, Nothing, Nothing, Now(), strLoginUserName, Nothing,
                                                                                                    Nothing, "1",
                                                                                                    Date.Today.Date, Nothing, Nothing, Nothing, Nothing, Nothing, 0, Nothing,
                                                                                                    Nothing, Nothing, Nothing, Nothing, -1, command, trans, con)
 
-                                                        DB.BaseSql.DAT.BasePayMDL.DeleteActPayVisaData(intActYear, intActNoOri, intDefYear, intReportPayNoTemp, intAcvNo1, 0, 0, command, trans, con)
+                                                        DB.BaseSql.DAT.BasePayMDL.DeleteActPayVisaData(intActYear, intActNoOri, intDefYear, intResPayNoTemp, intAcvNo1, 0, 0, command, trans, con)
                                                     End If
                                                 Else
                                                     '不是分割轉帳件
@@ -273,54 +265,54 @@ Partial Public Class FrmCarryFun
                                                 End If
                                             End If
                                             If blnExistFlag = False Then
-                                                DB.BaseSql.DAT.BasePayMDL.DeleteActPayData(intActYear, intActNo, intDefYear, intReportPayNoTemp, strLoginUserName, command, trans, con)
-                                                DB.BaseSql.DAT.BasePayMDL.InsertActPayData(intActYear, intActNo, intDefYear, intReportPayNoTemp, 12, 31, intActYear + 1911 & "/12/31", "2", strBgtDepCode, intActYear + 1911 & "/12/31", strDefTeamNo, strLoginDepNo,
+                                                DB.BaseSql.DAT.BasePayMDL.DeleteActPayData(intActYear, intActNo, intDefYear, intResPayNoTemp, strLoginUserName, command, trans, con)
+                                                DB.BaseSql.DAT.BasePayMDL.InsertActPayData(intActYear, intActNo, intDefYear, intResPayNoTemp, 12, 31, intActYear + 1911 & "/12/31", "2", strBgtDepCode, intActYear + 1911 & "/12/31", strDefTeamNo, strLoginDepNo,
                                                                                            Nothing, strLoginUserName, Nothing, "結轉保留", Nothing, Nothing, Nothing, Nothing, Now(), strLoginUserName, Nothing,
                                                                                            Nothing, "1",
                                                                                            Date.Today.Date, Nothing, Nothing, Nothing, Nothing, Nothing, 0, Nothing,
                                                                                            Nothing, Nothing, Nothing, Nothing, -1, command, trans, con)
 
-                                                DB.BaseSql.DAT.BasePayMDL.DeleteActPayVisaData(intActYear, intActNo, intDefYear, intReportPayNoTemp, intAcvNo1, 0, 0, command, trans, con)
+                                                DB.BaseSql.DAT.BasePayMDL.DeleteActPayVisaData(intActYear, intActNo, intDefYear, intResPayNoTemp, intAcvNo1, 0, 0, command, trans, con)
                                             Else
                                             End If
 
-                                            If intAcpPayMoney > 0 Then
+                                            If dblAcpPayMoney > 0 Then
                                                 ' The record type is 1, 2 or 3 (payable carry,
                                                 ' reserve carry, budget release). Each is written
                                                 ' only when its amount is above zero. CInt on an
                                                 ' empty or non-numeric outlay year throws, which
                                                 ' rolls back every row.
-                                                DB.BaseSql.DAT.BasePayMDL.InsertActPayVisaDataForCarryOver(intActYear, intActNo, intDefYear, intReportPayNoTemp, intAcvNo, intAcvNo1, intAcmNo1, intAcmNo2, intAcvNo2, 1, intActNoOri, strPlanCode, CInt(strOutlayYear), strOutlayCode, strBgtSourceCode, strAccKind, strBizCode, "0", 0, 0, Nothing, Nothing, Nothing, Nothing, 0, Nothing, Nothing, Nothing, Nothing, Nothing, 0, 0, Nothing, command, trans, con, Nothing, Nothing, strBgtDepCodeScope, "1", "歲出應付款結轉", intAcpPayMoney)
+                                                DB.BaseSql.DAT.BasePayMDL.InsertActPayVisaDataForCarryOver(intActYear, intActNo, intDefYear, intResPayNoTemp, intAcvNo, intAcvNo1, intAcmNo1, intAcmNo2, intAcvNo2, 1, intActNoOri, strPlanCode, CInt(strOutlayYear), strOutlayCode, strBgtSourceCode, strAccKind, strBizCode, "0", 0, 0, Nothing, Nothing, Nothing, Nothing, 0, Nothing, Nothing, Nothing, Nothing, Nothing, 0, 0, Nothing, command, trans, con, Nothing, Nothing, strBgtDepCodeScope, "1", "歲出應付款結轉", dblAcpPayMoney)
                                             End If
 
-                                            If intAcpReservedMoney > 0 Then
-                                                DB.BaseSql.DAT.BasePayMDL.InsertActPayVisaDataForCarryOver(intActYear, intActNo, intDefYear, intReportPayNoTemp, intAcvNo, intAcvNo1, intAcmNo1, intAcmNo2, intAcvNo2, 2, intActNoOri, strPlanCode, CInt(strOutlayYear), strOutlayCode, strBgtSourceCode, strAccKind, strBizCode, "0", 0, 0, Nothing, Nothing, Nothing, Nothing, 0, Nothing, Nothing, Nothing, Nothing, Nothing, 0, 0, Nothing, command, trans, con, Nothing, Nothing, strBgtDepCodeScope, "2", "保留數準備結轉", intAcpReservedMoney)
+                                            If dblAcpReservedMoney > 0 Then
+                                                DB.BaseSql.DAT.BasePayMDL.InsertActPayVisaDataForCarryOver(intActYear, intActNo, intDefYear, intResPayNoTemp, intAcvNo, intAcvNo1, intAcmNo1, intAcmNo2, intAcvNo2, 2, intActNoOri, strPlanCode, CInt(strOutlayYear), strOutlayCode, strBgtSourceCode, strAccKind, strBizCode, "0", 0, 0, Nothing, Nothing, Nothing, Nothing, 0, Nothing, Nothing, Nothing, Nothing, Nothing, 0, 0, Nothing, command, trans, con, Nothing, Nothing, strBgtDepCodeScope, "2", "保留數準備結轉", dblAcpReservedMoney)
                                             End If
-                                            If intAcmMoney > 0 Then
-                                                DB.BaseSql.DAT.BasePayMDL.InsertActPayVisaData(intActYear, intActNo, intDefYear, intReportPayNoTemp, intAcvNo, intAcvNo1, intAcmNo1, intAcmNo2, intAcvNo2, 3, intActNoOri, strPlanCode, CInt(strOutlayYear), strOutlayCode, strBgtSourceCode, strAccKind, strBizCode, "0", 0, 0, Nothing, Nothing, Nothing, Nothing, intAcmMoney, Nothing, Nothing, Nothing, Nothing, Nothing, 0, 0, Nothing, command, trans, con, Nothing, Nothing, strBgtDepCodeScope, Nothing, "結轉釋放預算")
+                                            If dblAdjustMoney > 0 Then
+                                                DB.BaseSql.DAT.BasePayMDL.InsertActPayVisaData(intActYear, intActNo, intDefYear, intResPayNoTemp, intAcvNo, intAcvNo1, intAcmNo1, intAcmNo2, intAcvNo2, 3, intActNoOri, strPlanCode, CInt(strOutlayYear), strOutlayCode, strBgtSourceCode, strAccKind, strBizCode, "0", 0, 0, Nothing, Nothing, Nothing, Nothing, dblAdjustMoney, Nothing, Nothing, Nothing, Nothing, Nothing, 0, 0, Nothing, command, trans, con, Nothing, Nothing, strBgtDepCodeScope, Nothing, "結轉釋放預算")
                                             End If
                                         Else
                                             ' The sub-payment number comes from the grid when it
                                             ' is present, otherwise from GetMaxAcpPayNo1Val under
                                             ' the existing pay number.
-                                            Dim intReportPayNo1Temp As Integer = intReportPayNo1
-                                            If intReportPayNo1Temp = 0 Then
-                                                intReportPayNo1Temp = DB.BaseSql.DAT.BasePayVal.GetMaxAcpPayNo1Val(intActYear, intActNo, intDefYear, intAcpPayNo, command, trans, con)
+                                            Dim intResPayNo1Temp As Integer = intResPayNo1
+                                            If intResPayNo1Temp = 0 Then
+                                                intResPayNo1Temp = DB.BaseSql.DAT.BasePayVal.GetMaxAcpPayNo1Val(intActYear, intActNo, intDefYear, intAcpPayNo, command, trans, con)
                                             End If
-                                            DB.OffSet.DAT.DML.InsertActPay1Data(intActYear, intActNo, intDefYear, intAcpPayNo, intReportPayNo1Temp, intDefYear, 12, 31, intActYear + 1911 & "/12/31", intActYear + 1911 & "/12/31", strDefTeamNo, strBgtDepCode, Nothing, strLoginUserName, Nothing, "結轉保留", Nothing,
+                                            DB.OffSet.DAT.DML.InsertActPay1Data(intActYear, intActNo, intDefYear, intAcpPayNo, intResPayNo1Temp, intDefYear, 12, 31, intActYear + 1911 & "/12/31", intActYear + 1911 & "/12/31", strDefTeamNo, strBgtDepCode, Nothing, strLoginUserName, Nothing, "結轉保留", Nothing,
                                                                                Now(), strLoginUserName, Nothing, strLoginUserName,
                                                                                "1",
                                            Date.Today.Date, Nothing, Nothing, strLoginUserName, Nothing, Nothing, command, trans, con, Nothing, "2")
 
-                                            If intAcpPayMoney > 0 Then
-                                                DB.OffSet.DAT.DML.InsertActPayVisa1DataForCarryOver(intActYear, intActNo, intDefYear, intAcpPayNo, intAcvNo, intAcvNo1, intAcmNo1, intAcmNo2, intAcvNo2, intAcvSubNo, intActNoOri, intReportPayNo1Temp, 1, strPlanCode, CInt(strOutlayYear), strOutlayCode, strBgtSourceCode, strAccKind, strBizCode, "0", 0, 0, Nothing, Nothing, Nothing, 0, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, 0, 0, Nothing, command, trans, con, "1", strBgtDepCodeScope, "歲出應付數結轉", intAcpPayMoney)
+                                            If dblAcpPayMoney > 0 Then
+                                                DB.OffSet.DAT.DML.InsertActPayVisa1DataForCarryOver(intActYear, intActNo, intDefYear, intAcpPayNo, intAcvNo, intAcvNo1, intAcmNo1, intAcmNo2, intAcvNo2, intAcvSubNo, intActNoOri, intResPayNo1Temp, 1, strPlanCode, CInt(strOutlayYear), strOutlayCode, strBgtSourceCode, strAccKind, strBizCode, "0", 0, 0, Nothing, Nothing, Nothing, 0, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, 0, 0, Nothing, command, trans, con, "1", strBgtDepCodeScope, "歲出應付數結轉", dblAcpPayMoney)
                                             End If
-                                            If intAcpReservedMoney > 0 Then
-                                                DB.OffSet.DAT.DML.InsertActPayVisa1DataForCarryOver(intActYear, intActNo, intDefYear, intAcpPayNo, intAcvNo, intAcvNo1, intAcmNo1, intAcmNo2, intAcvNo2, intAcvSubNo, intActNoOri, intReportPayNo1Temp, 2, strPlanCode, CInt(strOutlayYear), strOutlayCode, strBgtSourceCode, strAccKind, strBizCode, "0", 0, 0, Nothing, Nothing, Nothing, 0, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, 0, 0, Nothing, command, trans, con, "2", strBgtDepCodeScope, "保留數準備結轉", intAcpReservedMoney)
+                                            If dblAcpReservedMoney > 0 Then
+                                                DB.OffSet.DAT.DML.InsertActPayVisa1DataForCarryOver(intActYear, intActNo, intDefYear, intAcpPayNo, intAcvNo, intAcvNo1, intAcmNo1, intAcmNo2, intAcvNo2, intAcvSubNo, intActNoOri, intResPayNo1Temp, 2, strPlanCode, CInt(strOutlayYear), strOutlayCode, strBgtSourceCode, strAccKind, strBizCode, "0", 0, 0, Nothing, Nothing, Nothing, 0, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, 0, 0, Nothing, command, trans, con, "2", strBgtDepCodeScope, "保留數準備結轉", dblAcpReservedMoney)
                                             End If
 
-                                            If intAcmMoney > 0 Then
-                                                DB.OffSet.DAT.DML.InsertActPayVisa1Data(intActYear, intActNo, intDefYear, intAcpPayNo, intAcvNo, intAcvNo1, intAcmNo1, intAcmNo2, intAcvNo2, intAcvSubNo, intActNoOri, intReportPayNo1Temp, 3, strPlanCode, CInt(strOutlayYear), strOutlayCode, strBgtSourceCode, strAccKind, strBizCode, "0", 0, 0, Nothing, Nothing, Nothing, intAcmMoney, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, 0, 0, Nothing, command, trans, con, Nothing, strBgtDepCodeScope, "結轉釋放預算")
+                                            If dblAdjustMoney > 0 Then
+                                                DB.OffSet.DAT.DML.InsertActPayVisa1Data(intActYear, intActNo, intDefYear, intAcpPayNo, intAcvNo, intAcvNo1, intAcmNo1, intAcmNo2, intAcvNo2, intAcvSubNo, intActNoOri, intResPayNo1Temp, 3, strPlanCode, CInt(strOutlayYear), strOutlayCode, strBgtSourceCode, strAccKind, strBizCode, "0", 0, 0, Nothing, Nothing, Nothing, dblAdjustMoney, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, 0, 0, Nothing, command, trans, con, Nothing, strBgtDepCodeScope, "結轉釋放預算")
                                             End If
 
                                         End If
@@ -333,7 +325,7 @@ Partial Public Class FrmCarryFun
                                         If strFunFlag <> "1" Then
                                             ' TBNextYear is parsed with Val, so a blank or
                                             ' non-numeric entry is passed as 0.
-                                            result = DB.DbSum.DAT.BudgetDT.ActNoToNextYearRestV2(CType(MyWebTools.ObjCtrlTool.GetCtrlVal(DataGrid1.Items(A), "LBdgAcmWordNum"), String), intActYear, -1, True, con, Nothing, Val(TBNextYear.Text), "1", trans)
+                                            result = DB.DbSum.DAT.BudgetDT.ActNoToNextYearRestV2(MyWebTools.ObjCtrlTool.GetCtrlVal(DataGrid1.Items(A), "LBdgAcmWordNum"), intActYear, -1, True, con, Nothing, Val(TBNextYear.Text), "1", trans)
                                             ' A negative result is a failure code. It is shown in
                                             ' the message and the loop moves on; the transaction
                                             ' is not rolled back.
@@ -341,7 +333,7 @@ Partial Public Class FrmCarryFun
                                                 If strResult <> "" Then strResult += vbCrLf
                                                 strResult += "動支編號：" & MyWebTools.ObjCtrlTool.GetCtrlVal(DataGrid1.Items(A), "LBdgAcmWordNum") & "更新失敗。(原因：" & result & ")"
                                             Else
-                                                UpdateCarryOverData(intActYear, intActNoOri, intAcpPayYear, result, command, trans, con, intAcpReservedMoney, intAcpPayMoney)
+                                                UpdateCarryOverData(intActYear, intActNoOri, intAcpPayYear, result, command, trans, con, dblAcpReservedMoney, dblAcpPayMoney)
                                             End If
                                         End If
                                     Else
@@ -351,14 +343,14 @@ Partial Public Class FrmCarryFun
                                                 ' a different word number. That only works if rows
                                                 ' sharing a word number are adjacent in the grid;
                                                 ' otherwise a group is finished more than once.
-                                                If strSameWordNum <> CType(MyWebTools.ObjCtrlTool.GetCtrlVal(DataGrid1.Items(A + 1), "LBdgAcmWordNum"), String) Then
+                                                If strSameWordNum <> MyWebTools.ObjCtrlTool.GetCtrlVal(DataGrid1.Items(A + 1), "LBdgAcmWordNum") Then
                                                     If strFunFlag <> "1" Then
                                                         result = DB.DbSum.DAT.BudgetDT.ActNoToNextYearRestV2(strSameWordNum, intActYear, -1, True, con, Nothing, Val(TBNextYear.Text), "1", trans)
                                                         If result < 0 Then
                                                             If strResult <> "" Then strResult += vbCrLf
                                                             strResult += "動支編號：" & strSameWordNum & "更新失敗。(原因：" & result & ")"
                                                         Else
-                                                            UpdateCarryOverData(intActYear, intActNoOri, intAcpPayYear, result, command, trans, con, intAcpReservedMoney, intAcpPayMoney)
+                                                            UpdateCarryOverData(intActYear, intActNoOri, intAcpPayYear, result, command, trans, con, dblAcpReservedMoney, dblAcpPayMoney)
                                                         End If
                                                     End If
                                                 End If
@@ -380,10 +372,8 @@ Partial Public Class FrmCarryFun
                     Else
                         ' Unselected rows still reset the group word number and selection state,
                         ' so hidden rows after them are not processed.
-                        strSameWordNum = CType(MyWebTools.ObjCtrlTool.GetCtrlVal(DataGrid1.Items(A), "LBdgAcmWordNum"), String)
+                        strSameWordNum = MyWebTools.ObjCtrlTool.GetCtrlVal(DataGrid1.Items(A), "LBdgAcmWordNum")
                         strCheck = IIf(objcb.Checked = True, "1", "0")
-                        Dim strReason As String
-                        strReason = Trim(CType(DataGrid1.Items(A).FindControl("TBReason"), TextBox).Text)
                     End If
                 End With
             Next

@@ -320,14 +320,9 @@ Partial Public Class FrmCarryFun
         ' Both values default to -1, which means not given, and then the full carry runs. A
         ' negative value in either one also runs the full carry.
         If ((parReserveMoney >= 0) And (parPayableMoney >= 0)) Then
-            Dim myAcvCostKind As Double = 0
-            myAcvCostKind = atof(parReserveMoney)
-            Dim myAcvOakMoney As Double = 0
-            myAcvOakMoney = atof(parPayableMoney)
-
             ' Payable above zero with reserve exactly 0 selects the flag-only batch. Every other
             ' combination runs the full carry.
-            If ((myAcvOakMoney > 0) And (myAcvCostKind = 0)) Then
+            If ((parPayableMoney > 0) And (parReserveMoney = 0)) Then
                 GetDBExec(myUpdate2.ToString, myParameter, parSqlCn, parSqlTrans)
             Else
                 GetDBExec(mySQL.ToString, myParameter, parSqlCn, parSqlTrans)

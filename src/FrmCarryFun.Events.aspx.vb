@@ -196,20 +196,20 @@ Partial Public Class FrmCarryFun
     ''' </summary>
     Private Sub HideCBdgSelect()
         Dim intI As Integer
-        Dim strString As String = ""
-        Dim strString2 As String = ""
+        Dim strLastWordNum As String = ""
+        Dim strWordNum As String = ""
 
         With DataGrid1
             For intI = 0 To .Items.Count - 1
-                strString2 = CStr(GetCtrlVal(DataGrid1.Items(intI), "LBdgAcmWordNum"))
+                strWordNum = GetCtrlVal(DataGrid1.Items(intI), "LBdgAcmWordNum")
 
-                If strString = strString2 Then
+                If strLastWordNum = strWordNum Then
                     CType(.Items(intI).FindControl("CBdgSelect"), CheckBox).Visible = False
                     CType(.Items(intI).FindControl("TBReason"), TextBox).Visible = False
                 Else
                     CType(.Items(intI).FindControl("CBdgSelect"), CheckBox).Visible = True
                     CType(.Items(intI).FindControl("TBReason"), TextBox).Visible = True
-                    strString = strString2
+                    strLastWordNum = strWordNum
                 End If
             Next
         End With
@@ -221,7 +221,7 @@ Partial Public Class FrmCarryFun
         Dim strDoMsg As String
         Dim strAcmWordNum As String
         Dim intAcmYear As Integer
-        Dim intAcmNo1 As Integer
+        Dim intAcmBgtAcmNo As Integer
         Dim intRtn As Integer
 
         With DataGrid2
@@ -234,13 +234,13 @@ Partial Public Class FrmCarryFun
                         intAcmYear = CInt(CType(.FindControl("LBdgAcmYear"), Label).Text)
                         ' The label's ToolTip carries last year's voucher number (acmBgtAcmNo),
                         ' the key the reason was saved under; CInt throws if it is blank.
-                        intAcmNo1 = CInt(CType(.FindControl("LBdgAcmWordNum"), Label).ToolTip)
-                        intRtn = BudgetDT.DelActNoData(strAcmWordNum, Val(intAcmYear), -1, True, Nothing)
+                        intAcmBgtAcmNo = CInt(CType(.FindControl("LBdgAcmWordNum"), Label).ToolTip)
+                        intRtn = BudgetDT.DelActNoData(strAcmWordNum, intAcmYear, -1, True, Nothing)
                         ' A refused delete keeps the document, so its reason stays too.
                         If intRtn < 0 Then
                             strDoMsg = strDoMsg & "動支編號：" & strAcmWordNum & "刪除失敗。(原因：" & intRtn & ")" & vbCrLf
                         Else
-                            DeleteCarryOverReason(strAcmWordNum, Val(intAcmYear) - 1, Val(intAcmNo1), 0)
+                            DeleteCarryOverReason(strAcmWordNum, intAcmYear - 1, intAcmBgtAcmNo, 0)
                         End If
                     End If
                 End With
@@ -273,18 +273,16 @@ Partial Public Class FrmCarryFun
     ''' </summary>
     Private Sub HideCBdgSelect2()
         Dim intI As Integer
-        Dim strString As String = ""
+        Dim strLastWordNum As String = ""
         Dim objLBdgAcmWordNum As Label
         Dim objLBdgPayCnt As Label
-        Dim blnVisible As Boolean = False
-        Dim intISelIndex As Integer = -1
         With DataGrid2
             For intI = 0 To .Items.Count - 1
 
                 objLBdgAcmWordNum = CType(.Items(intI).FindControl("LBdgAcmWordNum"), Label)
                 objLBdgPayCnt = CType(.Items(intI).FindControl("LBdgPayCnt"), Label)
 
-                If strString = objLBdgAcmWordNum.Text Then
+                If strLastWordNum = objLBdgAcmWordNum.Text Then
                     CType(.Items(intI).FindControl("CBdgSelect2"), CheckBox).Visible = False
 
                     '不為 0 則不能刪除(已作帳)
@@ -302,7 +300,7 @@ Partial Public Class FrmCarryFun
                         CType(.Items(intI).FindControl("CBdgSelect2"), CheckBox).Enabled = True
                     End If
 
-                    strString = objLBdgAcmWordNum.Text
+                    strLastWordNum = objLBdgAcmWordNum.Text
                 End If
 
             Next

@@ -13,15 +13,15 @@ Partial Public Class FrmCarryFun
 #Region "后续年度Begin"
     Private Sub LoadDataSetNextYear()
         Dim dsNextYear As DataTable
-        Dim semPlaCod As String
-        Dim semPlaYearInt As String
+        Dim Par_OulVer As String
+        Dim Par_OulCode As String
         If Not DDLPlan.SelectedValue = "" Then
-            semPlaCod = Defense_XSS.XSSHtmlEncode(DDLPlan.SelectedValue, 0).Split(":")(0)
-            semPlaYearInt = Defense_XSS.XSSHtmlEncode(DDLPlan.SelectedValue, 0).Split(":")(1)
+            Par_OulVer = Defense_XSS.XSSHtmlEncode(DDLPlan.SelectedValue, 0).Split(":")(0)
+            Par_OulCode = Defense_XSS.XSSHtmlEncode(DDLPlan.SelectedValue, 0).Split(":")(1)
         End If
 
 
-        dsNextYear = GetReserveAllDT(CDbl(Me.TBYear.Text) + 1, 1, semPlaCod, semPlaYearInt, Defense_XSS.XSSHtmlEncode(DDLWorkDep.SelectedValue, 0), Defense_XSS.XSSHtmlEncode(DDLBgtDep.SelectedValue, 0), Nothing, Defense_XSS.XSSHtmlEncode(DDLOul.SelectedValue, 0), Defense_XSS.XSSHtmlEncode(TBacmWordNum.Text, 0), "1", "", False)
+        dsNextYear = GetReserveAllDT(CDbl(Me.TBYear.Text) + 1, 1, Par_OulVer, Par_OulCode, Defense_XSS.XSSHtmlEncode(DDLWorkDep.SelectedValue, 0), Defense_XSS.XSSHtmlEncode(DDLBgtDep.SelectedValue, 0), Nothing, Defense_XSS.XSSHtmlEncode(DDLOul.SelectedValue, 0), Defense_XSS.XSSHtmlEncode(TBacmWordNum.Text, 0), "1", "", False)
         Me.DataGrid2.DataSource = dsNextYear
         Me.DataGrid2.DataBind()
 

@@ -96,17 +96,17 @@ Public Class FrmCarryOver
     Private Sub LoadDataSet()
 
         Dim LvTable As DataTable
+        Dim LvPlanVer As String
         Dim LvPlanCode As String
-        Dim LvPlanYear As String
         ' A plan value must contain a colon, or Split(...)(1) throws IndexOutOfRangeException.
         ' With no plan chosen both parts stay Nothing, and CInt turns Nothing into 0.
         If DDLPlan.SelectedValue <> "" Then
-            LvPlanCode = (XSSHtmlEncode(DDLPlan.SelectedValue)).Split(":")(0)
-            LvPlanYear = (XSSHtmlEncode(DDLPlan.SelectedValue)).Split(":")(1)
+            LvPlanVer = (XSSHtmlEncode(DDLPlan.SelectedValue)).Split(":")(0)
+            LvPlanCode = (XSSHtmlEncode(DDLPlan.SelectedValue)).Split(":")(1)
         End If
 
         ' TBYear must hold an integer, or CInt throws.
-        LvTable = GetReserveDT(CInt(Me.TBYear.Text), , CInt(LvPlanCode), LvPlanYear, XSSHtmlEncode(DDLWorkDep.SelectedValue), , XSSHtmlEncode(DDLOul.SelectedValue), XSSHtmlEncode(TBacmWordNum.Text))
+        LvTable = GetReserveDT(CInt(Me.TBYear.Text), , CInt(LvPlanVer), LvPlanCode, XSSHtmlEncode(DDLWorkDep.SelectedValue), , XSSHtmlEncode(DDLOul.SelectedValue), XSSHtmlEncode(TBacmWordNum.Text))
 
         Me.DataGrid1.DataSource = LvTable
         Me.DataGrid1.DataBind()
@@ -137,15 +137,15 @@ Public Class FrmCarryOver
     Private Sub LoadDataSetNextYear()
 
         Dim LvTable As DataTable
+        Dim LvPlanVer As String
         Dim LvPlanCode As String
-        Dim LvPlanYear As String
         If XSSHtmlEncode(DDLPlan.SelectedValue) <> "" Then
-            LvPlanCode = (XSSHtmlEncode(DDLPlan.SelectedValue)).Split(":")(0)
-            LvPlanYear = (XSSHtmlEncode(DDLPlan.SelectedValue)).Split(":")(1)
+            LvPlanVer = (XSSHtmlEncode(DDLPlan.SelectedValue)).Split(":")(0)
+            LvPlanCode = (XSSHtmlEncode(DDLPlan.SelectedValue)).Split(":")(1)
         End If
         ' The year text plus 1 is added as a number under late binding, so "113" + 1 gives 114.
         ' Non-numeric text throws InvalidCastException.
-        LvTable = GetReserveDT(CInt(XSSHtmlEncode(Me.TBYear.Text) + 1), "1", CInt(LvPlanCode), LvPlanYear, XSSHtmlEncode(DDLWorkDep.SelectedValue), , XSSHtmlEncode(DDLOul.SelectedValue), XSSHtmlEncode(TBacmWordNum.Text))
+        LvTable = GetReserveDT(CInt(XSSHtmlEncode(Me.TBYear.Text) + 1), "1", CInt(LvPlanVer), LvPlanCode, XSSHtmlEncode(DDLWorkDep.SelectedValue), , XSSHtmlEncode(DDLOul.SelectedValue), XSSHtmlEncode(TBacmWordNum.Text))
 
         Me.DataGrid2.DataSource = LvTable
         Me.DataGrid2.DataBind()

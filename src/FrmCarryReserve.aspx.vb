@@ -94,18 +94,18 @@ Public Class FrmCarryReserve
 
     Private Sub LoadDataSet()
         Dim DTData As DataTable
+        Dim strPlanVer As String
         Dim strPlanCode As String
-        Dim strPlanYear As String
 
         ' The selected value must contain a colon when it is not empty; otherwise Split(":")(1)
         ' raises an exception. With no plan selected, both strings stay Nothing.
         If DDLPlan.SelectedValue <> "" Then
-            strPlanCode = XSSHtmlEncode(DDLPlan.SelectedValue, 0).Split(":")(0)
-            strPlanYear = XSSHtmlEncode(DDLPlan.SelectedValue, 0).Split(":")(1)
+            strPlanVer = XSSHtmlEncode(DDLPlan.SelectedValue, 0).Split(":")(0)
+            strPlanCode = XSSHtmlEncode(DDLPlan.SelectedValue, 0).Split(":")(1)
         End If
 
         ' CInt raises an exception when the year box is blank or not a number, so no query runs.
-        DTData = GetReserveDT(CInt(TBYear.Text), strPlanCode, strPlanYear, XSSHtmlEncode(DDLWorkDep.SelectedValue, 0), XSSHtmlEncode(DDLOul.SelectedValue, 0), XSSHtmlEncode(TBacmWordNum.Text, 0))
+        DTData = GetReserveDT(CInt(TBYear.Text), strPlanVer, strPlanCode, XSSHtmlEncode(DDLWorkDep.SelectedValue, 0), XSSHtmlEncode(DDLOul.SelectedValue, 0), XSSHtmlEncode(TBacmWordNum.Text, 0))
         DataGrid1.DataSource = DTData
         DataGrid1.DataBind()
     End Sub
