@@ -230,7 +230,7 @@ Partial Class FrmCarryFun
                     ' above 0.
                     If cb.Checked = True Then
                         '如果勾選軟刪除，還復
-                        If Val(intResPayNo & "") > 0 Then
+                        If intResPayNo > 0 Then
                             DB.BaseSql.DAT.BasePayMDL.DeleteActPayData(intAcm_Year, intAcm_No, intDefYear, intResPayNo, strLoginUserName, objSqlCmd, objSqlTran, objPayConn)
                             DB.BaseSql.DAT.BasePayMDL.DeleteActPayVisaData(intAcm_Year, intAcm_No, intDefYear, intResPayNo, intAcm_No1, 0, 0, objSqlCmd, objSqlTran, objPayConn)
                         End If

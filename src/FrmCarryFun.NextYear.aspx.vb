@@ -26,11 +26,9 @@ Partial Public Class FrmCarryFun
         Me.DataGrid2.DataBind()
 
         Dim sumApply As Double = 0
-        Dim sumUnPaid As Double = 0
         Dim i As Integer
         For i = 0 To dsNextYear.Rows.Count - 1
             sumApply = sumApply + Val(dsNextYear.Rows(i)("acvMoney") & "")
-            sumUnPaid = sumUnPaid + Val(dsNextYear.Rows(i)("TotalMoneyUnPaid") & "")
         Next
         Me.LBCarryTotal.Text = Format(sumApply, "#,##0")
     End Sub

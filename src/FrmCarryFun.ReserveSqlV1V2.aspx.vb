@@ -28,15 +28,15 @@ Partial Class FrmCarryFun
     Optional ByVal parCntTmpPayFlag As String = "1") As String
 
         ' The string starts as Nothing; VB treats it as an empty string on the first +=.
-        Dim sReturl As String
+        Dim strSqlCmd As String
         ' The derived table DS lets the outer Where filter on the computed aliases
         ' TotalTempPayLeft and TotalMoneyUnPaid. Distinct only merges rows that are equal in every
         ' column. TotalOffSetPaid and TotalTempPayLeft depend on the joined payment, so rows of
         ' different payments usually stay apart.
-        sReturl += " Select Distinct DS.*, ED.acmReason From ( " & vbCrLf
+        strSqlCmd += " Select Distinct DS.*, ED.acmReason From ( " & vbCrLf
         'value:单号            word:文号              名称           money:金额             
         'People:更改人  markdate:更改日期   memo:备注     Reason:原因           
-        sReturl += " SELECT  " & vbCrLf & _
+        strSqlCmd += " SELECT  " & vbCrLf & _
                    "   ISNULL(ISNULL(M2.acmYear, M1.acmYear), M.acmYear) AS acmyear " & vbCrLf & _
                    " , ISNULL(ISNULL(M2.acmNo, M1.acmNo), M.acmNo) AS acmNo " & vbCrLf & _
                    " , ISNULL(ISNULL(M2.acmNo1, M1.acmNo1), 0) AS acmNo1 " & vbCrLf & _
@@ -55,7 +55,7 @@ Partial Class FrmCarryFun
                    "   , IsNull(V1.acvPlanCode, V.acvPlanCode) As acvPlanCode  " & vbCrLf & _
                    " , ISNULL(ISNULL(V2.acvMoney, V1.acvMoney), V.acvMoney) AS acvMoney " & vbCrLf
         '--------------------------------------------------------------------------------		
-        sReturl += " , (   SELECT IsNull(SUM(IsNull(PVD.acvMoney,0)+ IsNull(PVD.acvAdjustmoney,0) ) ,0)  " & vbCrLf & _
+        strSqlCmd += " , (   SELECT IsNull(SUM(IsNull(PVD.acvMoney,0)+ IsNull(PVD.acvAdjustmoney,0) ) ,0)  " & vbCrLf & _
                          " FROM actpayVisa PVD  " & vbCrLf & _
                          " WHERE PVD.acmyear = ISNULL(ISNULL(V2.acmYear, V1.acmYear), V.acmYear) " & vbCrLf & _
                          "   AND PVD.acmno = ISNULL(ISNULL(V2.acmNo, V1.acmNo), V.acmNo)  " & vbCrLf & _
@@ -90,9 +90,9 @@ Partial Class FrmCarryFun
                          "    ) AS TotalOffSetPaid  "
 
         '--------------------------------------------------------------------------------
-        sReturl += " , ISNULL(ISNULL(IsNull(V2.acvMemo, M2.acmMemo), IsNull(V1.acvMemo, M1.acmMemo)), IsNull(V.acvMemo, M.acmMemo)) AS acmMemo  " & vbCrLf
+        strSqlCmd += " , ISNULL(ISNULL(IsNull(V2.acvMemo, M2.acmMemo), IsNull(V1.acvMemo, M1.acmMemo)), IsNull(V.acvMemo, M.acmMemo)) AS acmMemo  " & vbCrLf
         '可用金额
-        sReturl += " , ( " & vbCrLf & _
+        strSqlCmd += " , ( " & vbCrLf & _
                    "            ISNULL(ISNULL(V2.acvMoney, V1.acvMoney), V.acvMoney) -  " & vbCrLf & _
                      "               ( SELECT IsNull(SUM(IsNull(PVD.acvMoney,0)+ IsNull(PVD.acvAdjustmoney,0) ),0)  " & vbCrLf & _
                    "                       FROM actpayVisa PVD  WHERE PVD.acmyear = ISNULL(ISNULL(M2.acmYear, M1.acmYear), M.acmYear)  " & vbCrLf & _
@@ -109,7 +109,7 @@ Partial Class FrmCarryFun
         ' temporary amount minus what actpayVisa1 has offset against the same payment. For
         ' example, 500 paid temporarily with 300 offset leaves 200. Rows with a non-temporary
         ' payment or with no payment get 0.
-        sReturl += " , Case When IsNull(PV.acvPrePayFlag,0)='1' Then " & vbCrLf & _
+        strSqlCmd += " , Case When IsNull(PV.acvPrePayFlag,0)='1' Then " & vbCrLf & _
                     "           (   SELECT IsNull(SUM(IsNull(PVD.acvMoney,0)+ IsNull(PVD.acvAdjustmoney,0) ) ,0)  " & vbCrLf & _
                    "                       FROM actpayVisa PVD " & vbCrLf & _
                    "                       WHERE PVD.acmyear = ISNULL(ISNULL(V2.acmYear, V1.acmYear), V.acmYear) " & vbCrLf & _
@@ -142,13 +142,13 @@ Partial Class FrmCarryFun
                    " End As TotalTempPayLeft  " & vbCrLf
 
         '该预名是否已全部终止执行：预约数多余会计年度差1年的收付单张数 
-        sReturl += ", (    SELECT COUNT(*) FROM actMain MD  " & vbCrLf & _
+        strSqlCmd += ", (    SELECT COUNT(*) FROM actMain MD  " & vbCrLf & _
                    " WHERE  MD.acmYear = ISNULL(ISNULL(M2.acmYear, M1.acmYear), M.acmYear) + 1  " & vbCrLf & _
                    " And MD.acmWordNum=M.acmWordNum  " & vbCrLf & _
                    ") AS DoneFlag  " & vbCrLf
 
         '是否已转支付：已写入 预约支付年度当年支付的张数
-        sReturl += ", (Select Count(PVD.acpPayNo) From    " & vbCrLf & _
+        strSqlCmd += ", (Select Count(PVD.acpPayNo) From    " & vbCrLf & _
                    " actPayVisa PVD   " & vbCrLf & _
                    " Where PVD.acmYear =  ISNULL(ISNULL(V2.acmYear, V1.acmYear), V.acmYear)  " & vbCrLf & _
                    " AND PVD.acmNo = ISNULL(ISNULL(V2.acmNo, V1.acmNo), V.acmNo) " & vbCrLf & _
@@ -163,7 +163,7 @@ Partial Class FrmCarryFun
         ' This is the first payment number of the line whose actPay kind is '2', or null when
         ' there is none. There is no Order By, so with several such payments any one of them may
         ' be returned.
-        sReturl += ", (Select top 1 PVD.acpPayNo From actPay PD  " & vbCrLf & _
+        strSqlCmd += ", (Select top 1 PVD.acpPayNo From actPay PD  " & vbCrLf & _
                    " Join actPayVisa PVD On PD.acmYear=PVD.acmYear And PD.acmNo=PVD.acmNo  " & vbCrLf & _
                    " And PD.acpPayYear=PVD.acpPayYear And PD.acpPayNo=PVD.acpPayNo  " & vbCrLf & _
                    " Where PVD.acmYear =  ISNULL(ISNULL(V2.acmYear, V1.acmYear), V.acmYear)   " & vbCrLf & _
@@ -176,12 +176,12 @@ Partial Class FrmCarryFun
                    " And PD.acpPayKind = '2'  " & vbCrLf & _
                    " ) as ResPayNo  " & vbCrLf
         '--------------------------------------------------------------------------------
-        sReturl += " , M.acmBgtYear, M.acmBgtAcmNo, IsNull(IsNull(M1.acmBgtUnitNo, M1.acmWorkUnitNo), IsNull(M.acmBgtUnitNo, M.acmWorkUnitNo)) As acmBgtUnitNo " & vbCrLf
+        strSqlCmd += " , M.acmBgtYear, M.acmBgtAcmNo, IsNull(IsNull(M1.acmBgtUnitNo, M1.acmWorkUnitNo), IsNull(M.acmBgtUnitNo, M.acmWorkUnitNo)) As acmBgtUnitNo " & vbCrLf
         ' The inner join to actVisa means a document with no visa line is never listed. Each
         ' output value comes from the deepest level present: M2/V2 first, then M1/V1, then M/V,
         ' with missing sub-numbers shown as 0. When no M1 row joins, M2.acmNo1 is compared with
         ' itself, so any M2 row with a non-null sub-number of the same document matches.
-        sReturl += " FROM  (actMain M Join actVisa V On  M.acmYear=V.acmYear And M.acmNo=V.acmNo )   " & vbCrLf & _
+        strSqlCmd += " FROM  (actMain M Join actVisa V On  M.acmYear=V.acmYear And M.acmNo=V.acmNo )   " & vbCrLf & _
                   " LEFT OUTER JOIN (actMain1 M1 Join actVisa1 V1 On M1.acmYear=V1.acmYear And M1.acmNo=V1.acmNo And M1.acmNo1=V1.acmNo1 ) ON M1.acmYear = M.acmYear AND M1.acmNo = M.acmNo   " & vbCrLf & _
                   " LEFT OUTER JOIN (actMain2 M2 Join actVisa2 V2 On M2.acmYear=V2.acmYear And M2.acmNo=V2.acmNo And M2.acmNo1=V2.acmNo1 And M2.acmNo2=V2.acmNo2) ON M2.acmYear = ISNULL(M1.acmYear, M.acmYear)  " & vbCrLf & _
                   " AND M2.acmNo = ISNULL(M1.acmNo, M.acmNo)  AND M2.acmNo1 = ISNULL(M1.acmNo1, M2.acmNo1)  LEFT OUTER JOIN codDepartName D ON ISNULL(M1.acmWorkUnitNo, M.acmWorkUnitNo) = D.dptCode "
@@ -189,53 +189,53 @@ Partial Class FrmCarryFun
         ' This gives one row per payment line of the deepest level, so a document with three
         ' payments appears three times. A document without payments keeps a single row with the PV
         ' columns null. The inner join drops payment lines that have no actPay header.
-        sReturl += " Left Join  ( actPayVisa PV INNER JOIN actPay P ON PV.acmYear = P.acmYear AND PV.acmNo = P.acmNo  AND PV.acmNo1=P.acmNo1 and PV.acpPayYear = P.acpPayYear AND PV.acpPayNo = P.acpPayNo )  On PV.acmYear =IsNull(IsNull(V2.acmYear, V1.acmYear),V.acmYear) And PV.acmNo=IsNull(IsNull(V2.acmNo ,V1.acmNo),V.acmNo )  And PV.acvNo=IsNull(IsNull(V2.acvNo, V1.acvNo), V.acvNo)   And PV.acmNo1= IsNull(IsNull(V2.acmNo1,V1.acmNo1),0) And PV.acvNo1=IsNull(IsNull(V2.acvNo1, V1.acvNo1),0)   And PV.acmNo2=IsNull(V2.acmNo2,0)  And PV.acvNo2= IsNull(V2.acvNo2,0) "
+        strSqlCmd += " Left Join  ( actPayVisa PV INNER JOIN actPay P ON PV.acmYear = P.acmYear AND PV.acmNo = P.acmNo  AND PV.acmNo1=P.acmNo1 and PV.acpPayYear = P.acpPayYear AND PV.acpPayNo = P.acpPayNo )  On PV.acmYear =IsNull(IsNull(V2.acmYear, V1.acmYear),V.acmYear) And PV.acmNo=IsNull(IsNull(V2.acmNo ,V1.acmNo),V.acmNo )  And PV.acvNo=IsNull(IsNull(V2.acvNo, V1.acvNo), V.acvNo)   And PV.acmNo1= IsNull(IsNull(V2.acmNo1,V1.acmNo1),0) And PV.acvNo1=IsNull(IsNull(V2.acvNo1, V1.acvNo1),0)   And PV.acmNo2=IsNull(V2.acmNo2,0)  And PV.acvNo2= IsNull(V2.acvNo2,0) "
 
         ' 1=1 lets every filter below begin with " And". parYear is an Integer, so it goes in
         ' unquoted. Text filters have single quotes doubled before being inlined. A filter string
         ' that is Nothing or empty adds no condition, because VB compares Nothing as equal to "".
         ' For parAcmBgtKind only whether it is non-empty matters; its value never reaches the SQL.
-        sReturl += "      Where 1=1 "
+        strSqlCmd += "      Where 1=1 "
         '查询条件 ：年度等于本年度
-        sReturl += " And ISNULL(ISNULL(M2.acmYear, M1.acmYear), M.acmYear)= " & parYear & " "
+        strSqlCmd += " And ISNULL(ISNULL(M2.acmYear, M1.acmYear), M.acmYear)= " & parYear & " "
         '主单，子单未定案
-        sReturl += " And IsNull(IsNull(M1.acmFinalKind, M.acmFinalKind),'0') = '0' "
+        strSqlCmd += " And IsNull(IsNull(M1.acmFinalKind, M.acmFinalKind),'0') = '0' "
         '主单，子单：审核通过
-        sReturl += " And IsNull(IsNull(M1.acmPassFlag,M.acmPassFlag),'')='1' "
+        strSqlCmd += " And IsNull(IsNull(M1.acmPassFlag,M.acmPassFlag),'')='1' "
         '主单，子单：科目
-        If parPlanCode <> "" Then sReturl += " And IsNull(IsNull(IsNull(V2.acvPlanCode, V1.acvPlanCode), V.acvPlanCode) ,'') Like  '" & Replace(parPlanCode, "'", "''") & "%'"
+        If parPlanCode <> "" Then strSqlCmd += " And IsNull(IsNull(IsNull(V2.acvPlanCode, V1.acvPlanCode), V.acvPlanCode) ,'') Like  '" & Replace(parPlanCode, "'", "''") & "%'"
         '主单，子单：部门编号
-        If parWorkDep <> Nothing Then sReturl += " And IsNull(IsNull(M1.acmWorkUnitNo, M.acmWorkUnitNo) ,0)= '" & Replace(parWorkDep, "'", "''") & "'"
+        If parWorkDep <> Nothing Then strSqlCmd += " And IsNull(IsNull(M1.acmWorkUnitNo, M.acmWorkUnitNo) ,0)= '" & Replace(parWorkDep, "'", "''") & "'"
 
         '用途代码
-        If parOulCode <> "" Then sReturl += " And IsNull(IsNull(IsNull(V2.acvOutlayCode, V1.acvOutlayCode), V.acvOutlayCode) ,'') Like  '" & Replace(parOulCode, "'", "''") & "%' " & vbCrLf
+        If parOulCode <> "" Then strSqlCmd += " And IsNull(IsNull(IsNull(V2.acvOutlayCode, V1.acvOutlayCode), V.acvOutlayCode) ,'') Like  '" & Replace(parOulCode, "'", "''") & "%' " & vbCrLf
         '子单条件：主单关键：正式文号
-        If parAcmWordNum <> Nothing Then sReturl += " And IsNull(IsNull(M.acmTopWordNum, M.acmSourWordNum) ,acmWordNum)= '" & Replace(parAcmWordNum, "'", "''") & "' " & vbCrLf
+        If parAcmWordNum <> Nothing Then strSqlCmd += " And IsNull(IsNull(M.acmTopWordNum, M.acmSourWordNum) ,acmWordNum)= '" & Replace(parAcmWordNum, "'", "''") & "' " & vbCrLf
 
         '子单条件：是否是概算后控单
-        If parAcmBgtKind <> Nothing Then sReturl += " And IsNull(M.acmBgtKind,'')='1' "
+        If parAcmBgtKind <> Nothing Then strSqlCmd += " And IsNull(M.acmBgtKind,'')='1' "
 
         ' The filters above act on joined rows inside DS, before the ED join, Distinct and the
         ' balance test.
-        sReturl += " ) DS  "
+        strSqlCmd += " ) DS  "
         '是概算后控单：联入原概算单信息
         If parAcmBgtKind <> Nothing Then
             ' Estimate-controlled rows take their reason from the estimate document they point to,
             ' not from their own numbers.
-            sReturl += " Left Join actExtraDtl ED On ED.acmYear=IsNull(DS.acmBgtYear,0) And ED.acmNo= IsNull(DS.acmBgtAcmNo,0)  "
+            strSqlCmd += " Left Join actExtraDtl ED On ED.acmYear=IsNull(DS.acmBgtYear,0) And ED.acmNo= IsNull(DS.acmBgtAcmNo,0)  "
         Else
             ' Otherwise ED matches the row's own year, number and first sub-number, with null
             ' sub-numbers compared as 0. Several ED rows with one key multiply the row.
-            sReturl += " Left Join actExtraDtl ED On ED.acmYear=DS.acmYear And ED.acmNo=DS.acmNo And IsNull(ED.acmNo1,0)=IsNull(DS.acmNo1,0) "
+            strSqlCmd += " Left Join actExtraDtl ED On ED.acmYear=DS.acmYear And ED.acmNo=DS.acmNo And IsNull(ED.acmNo1,0)=IsNull(DS.acmNo1,0) "
         End If
         '-----------------------------------------------------------------
-        sReturl += " Where (TotalTempPayLeft >0 Or TotalMoneyUnPaid >0) "
+        strSqlCmd += " Where (TotalTempPayLeft >0 Or TotalMoneyUnPaid >0) "
 
         ' Rows are sorted by word number, then number. Sub-documents sharing both come back in no
         ' fixed order.
-        sReturl += " Order by DS.acmWordNum , DS.acmNo "
+        strSqlCmd += " Order by DS.acmWordNum , DS.acmNo "
 
-        Return sReturl
+        Return strSqlCmd
     End Function
 
 
@@ -246,12 +246,12 @@ Partial Class FrmCarryFun
     ''' balances alone never keep a row.
     ''' </summary>
     Private Function GetReserveSqlV1(ByVal parYear As Integer, Optional ByVal parAcmBgtKind As String = Nothing, Optional ByVal parOulYear As Integer = 0, Optional ByVal parPlanCode As String = Nothing, Optional ByVal parWorkDep As String = Nothing, Optional ByVal parFieldTxt As String = Nothing) As String
-        Dim sReturl As String
+        Dim strSqlCmd As String
         ' Without Distinct, each ED row that matches a document yields its own copy of that row.
-        sReturl += " Select DS.*, ED.acmReason From ( " & vbCrLf
+        strSqlCmd += " Select DS.*, ED.acmReason From ( " & vbCrLf
         'value:单号            word:文号              名称           money:金额             
         'People:更改人  markdate:更改日期   memo:备注     Reason:原因           
-        sReturl += " SELECT  " & vbCrLf & _
+        strSqlCmd += " SELECT  " & vbCrLf & _
                    "   ISNULL(ISNULL(M2.acmYear, M1.acmYear), M.acmYear) AS acmyear " & vbCrLf & _
                    " , ISNULL(ISNULL(M2.acmNo, M1.acmNo), M.acmNo) AS acmNo " & vbCrLf & _
                    " , ISNULL(ISNULL(M2.acmNo1, M1.acmNo1), 0) AS acmNo1 " & vbCrLf & _
@@ -276,7 +276,7 @@ Partial Class FrmCarryFun
                    " , ISNULL(ISNULL(IsNull(V2.acvMemo, M2.acmMemo), IsNull(V1.acvMemo, M1.acmMemo)), IsNull(V.acvMemo, M.acmMemo)) AS acmMemo  " & vbCrLf
 
         '可用金额
-        sReturl += " , ( ISNULL(ISNULL(V2.acvMoney, V1.acvMoney), V.acvMoney) -  " & vbCrLf & _
+        strSqlCmd += " , ( ISNULL(ISNULL(V2.acvMoney, V1.acvMoney), V.acvMoney) -  " & vbCrLf & _
                  "   ( SELECT IsNull(SUM(IsNull(PVD.acvMoney,0)+ IsNull(PVD.acvAdjustmoney,0) ),0)  " & vbCrLf & _
                  " FROM actpayVisa PVD  WHERE PVD.acmyear = ISNULL(ISNULL(M2.acmYear, M1.acmYear), M.acmYear)  " & vbCrLf & _
                  " AND PVD.acmno = ISNULL(ISNULL(M2.acmNo, M1.acmNo), M.acmNo) " & vbCrLf & _
@@ -303,47 +303,47 @@ Partial Class FrmCarryFun
 
         ' Unlike GetReserveSqlV2, acmBgtUnitNo is not selected, so callers reading that column get
         ' no such field.
-        sReturl += " , M.acmBgtYear, M.acmBgtAcmNo " & vbCrLf
+        strSqlCmd += " , M.acmBgtYear, M.acmBgtAcmNo " & vbCrLf
         ' There is no payment join here, so each visa line of the deepest level gives one row
         ' before the ED join.
-        sReturl += " FROM  (actMain M Join actVisa V On  M.acmYear=V.acmYear And M.acmNo=V.acmNo )   " & vbCrLf & _
+        strSqlCmd += " FROM  (actMain M Join actVisa V On  M.acmYear=V.acmYear And M.acmNo=V.acmNo )   " & vbCrLf & _
                   " LEFT OUTER JOIN (actMain1 M1 Join actVisa1 V1 On M1.acmYear=V1.acmYear And M1.acmNo=V1.acmNo And M1.acmNo1=V1.acmNo1 ) ON M1.acmYear = M.acmYear AND M1.acmNo = M.acmNo   " & vbCrLf & _
                   " LEFT OUTER JOIN (actMain2 M2 Join actVisa2 V2 On M2.acmYear=V2.acmYear And M2.acmNo=V2.acmNo And M2.acmNo1=V2.acmNo1 And M2.acmNo2=V2.acmNo2) ON M2.acmYear = ISNULL(M1.acmYear, M.acmYear)  " & vbCrLf & _
                   " AND M2.acmNo = ISNULL(M1.acmNo, M.acmNo)  AND M2.acmNo1 = ISNULL(M1.acmNo1, M2.acmNo1)  LEFT OUTER JOIN codDepartName D ON ISNULL(M1.acmWorkUnitNo, M.acmWorkUnitNo) = D.dptCode " & _
                   " Where 1=1 "
         '查询条件 ：年度等于本年度
-        sReturl += " And ISNULL(ISNULL(M2.acmYear, M1.acmYear), M.acmYear)= " & parYear & " "
+        strSqlCmd += " And ISNULL(ISNULL(M2.acmYear, M1.acmYear), M.acmYear)= " & parYear & " "
         '主单，子单未定案
-        sReturl += " And IsNull(IsNull(M1.acmFinalKind, M.acmFinalKind),'0') = '0' "
+        strSqlCmd += " And IsNull(IsNull(M1.acmFinalKind, M.acmFinalKind),'0') = '0' "
         '主单，子单：审核通过
-        sReturl += " And IsNull(IsNull(M1.acmPassFlag,M.acmPassFlag),'')='1' "
+        strSqlCmd += " And IsNull(IsNull(M1.acmPassFlag,M.acmPassFlag),'')='1' "
         '主单，子单：科目
-        If parPlanCode <> "" Then sReturl += " And IsNull(IsNull(IsNull(V2.acvPlanCode, V1.acvPlanCode), V.acvPlanCode) ,'') Like  '" & Replace(parPlanCode, "'", "''") & "%'"
+        If parPlanCode <> "" Then strSqlCmd += " And IsNull(IsNull(IsNull(V2.acvPlanCode, V1.acvPlanCode), V.acvPlanCode) ,'') Like  '" & Replace(parPlanCode, "'", "''") & "%'"
         '主单，子单：年度
-        If parOulYear > 0 Then sReturl += " And IsNull(IsNull(IsNull(V2.acvOutlayYear, V1.acvOutlayYear), V.acvOutlayYear) ,0)= " & parOulYear
+        If parOulYear > 0 Then strSqlCmd += " And IsNull(IsNull(IsNull(V2.acvOutlayYear, V1.acvOutlayYear), V.acvOutlayYear) ,0)= " & parOulYear
         '主单，子单：部门编号
-        If parWorkDep <> Nothing Then sReturl += " And IsNull(IsNull(M1.acmWorkUnitNo, M.acmWorkUnitNo) ,0)= '" & Replace(parWorkDep, "'", "''") & "'"
+        If parWorkDep <> Nothing Then strSqlCmd += " And IsNull(IsNull(M1.acmWorkUnitNo, M.acmWorkUnitNo) ,0)= '" & Replace(parWorkDep, "'", "''") & "'"
 
         '子单条件：是否是概算后控单
-        If parAcmBgtKind <> Nothing Then sReturl += " And IsNull(M.acmBgtKind,'')='1' "
+        If parAcmBgtKind <> Nothing Then strSqlCmd += " And IsNull(M.acmBgtKind,'')='1' "
 
-        sReturl += " ) DS  "
+        strSqlCmd += " ) DS  "
         '是概算后控单：联入原概算单信息
         If parAcmBgtKind <> Nothing Then
             ' As in GetReserveSqlV2, estimate-controlled rows read the reason of the estimate
             ' document they point to.
-            sReturl += " Left Join actExtraDtl ED On ED.acmYear=IsNull(DS.acmBgtYear,0) And ED.acmNo= IsNull(DS.acmBgtAcmNo,0)  "
+            strSqlCmd += " Left Join actExtraDtl ED On ED.acmYear=IsNull(DS.acmBgtYear,0) And ED.acmNo= IsNull(DS.acmBgtAcmNo,0)  "
         Else
             ' ED matches the row's own keys, with null sub-numbers compared as 0.
-            sReturl += " Left Join actExtraDtl ED On ED.acmYear=DS.acmYear And ED.acmNo=DS.acmNo And IsNull(ED.acmNo1,0)=IsNull(DS.acmNo1,0) "
+            strSqlCmd += " Left Join actExtraDtl ED On ED.acmYear=DS.acmYear And ED.acmNo=DS.acmNo And IsNull(ED.acmNo1,0)=IsNull(DS.acmNo1,0) "
         End If
         '-----------------------------------------------------------------
-        sReturl += " Where TotalMoneyUnPaid >0 "
+        strSqlCmd += " Where TotalMoneyUnPaid >0 "
 
         ' Rows are sorted by word number, then number, the same order as GetReserveSqlV2.
-        sReturl += " Order by DS.acmWordNum , DS.acmNo "
+        strSqlCmd += " Order by DS.acmWordNum , DS.acmNo "
 
-        Return sReturl
+        Return strSqlCmd
     End Function
 
     Private Sub TBYear_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TBYear.TextChanged

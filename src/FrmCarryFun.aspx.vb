@@ -82,7 +82,7 @@ Partial Public Class FrmCarryFun
     Public strGrid1Height As String
 
     Protected Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        DB.LSBAct.DAT.BasicData.CheckSession(Me, Session("default_UserName"), "1")
+        DB.LSBAct.DAT.BasicData.CheckSession(Me, Session("default_UserName"), DB.LSBAct.DAT.UserRoleType_1)
 
         intDefYear = Session("Default_Year")
         intDefMonth = Session("Default_Month")
@@ -204,23 +204,11 @@ Partial Public Class FrmCarryFun
     End Sub
 
     Private Sub LoadDDLData(ByVal parOulYear As Integer)
-        Dim dtPlanOutlay As DataTable = New DataTable
-        Dim strPar_Flag As String
-        Dim intOulYear As Integer
-        Dim intFunNo As Integer
-        Dim intVer_Flag As Boolean
-        Dim strStr As String
-        Dim cnDB As SqlClient.SqlConnection
-        strPar_Flag = "=1"
-        intOulYear = parOulYear
-        intFunNo = 0
-        intVer_Flag = False
-        strStr = ""
-        cnDB = Nothing
-        dtPlanOutlay = DB.DbSum.DAT.codPlanOutlayDT.GetPlanCodeDT(strPar_Flag, Nothing,
-                                                          intOulYear, Nothing, Nothing,
-                                                          Nothing, intFunNo, intVer_Flag,
-                                                          strStr, cnDB)
+        Dim dtPlanOutlay As DataTable
+        dtPlanOutlay = DB.DbSum.DAT.codPlanOutlayDT.GetPlanCodeDT("=1", Nothing,
+                                                          parOulYear, Nothing, Nothing,
+                                                          Nothing, 0, False,
+                                                          "", Nothing)
 
         ' The bound table must supply "Name" and "Code" columns for the check box text and value.
         With CBLOutlay
@@ -238,11 +226,10 @@ Partial Public Class FrmCarryFun
         Dim Par_OulCode As String = Nothing
 
         If DDLPlan.SelectedValue <> "" Then
-            ' Chr(58) is ":", the same separator used for the DDLPlan values, so part 0 is the
-            ' version and part 1 is the code. With no plan selected, both stay Nothing and no plan
-            ' filter is applied.
-            Par_OulVer = InformationSecurityDefense.Defense_XSS.XSSHtmlEncode(DDLPlan.SelectedValue, 0).Split(Chr(58))(0)
-            Par_OulCode = InformationSecurityDefense.Defense_XSS.XSSHtmlEncode(DDLPlan.SelectedValue, 0).Split(Chr(58))(1)
+            ' ":" separates the DDLPlan values, so part 0 is the version and part 1 is the code.
+            ' With no plan selected, both stay Nothing and no plan filter is applied.
+            Par_OulVer = InformationSecurityDefense.Defense_XSS.XSSHtmlEncode(DDLPlan.SelectedValue, 0).Split(":")(0)
+            Par_OulCode = InformationSecurityDefense.Defense_XSS.XSSHtmlEncode(DDLPlan.SelectedValue, 0).Split(":")(1)
         End If
 
         dt = GetReserveAllDT(InformationSecurityDefense.Defense_XSS.XSSHtmlEncodeV1(TBYear.Text, 0),

@@ -78,7 +78,7 @@ Public Class FrmCarryOver
     ''' selected values are what BtnCarryNext sends with each carry.
     ''' </summary>
     Private Sub LoadDDLData(ByVal parOulYear As Integer)
-        Dim LvTable As New DataTable
+        Dim LvTable As DataTable
 
         LvTable = DB.DbSum.DAT.codPlanOutlayDT.GetPlanCodeDT(, , parOulYear)
         With CBLOutlay
@@ -188,9 +188,7 @@ Public Class FrmCarryOver
         End If
 
         Dim LvSql As String = GetReserveSql(parYear, parAcmBgtKind, parOulYear, LvStr, parWorkDep, parFieldTxt, LvOulCodeSTr, parAcmWordNum)
-        Dim LvDbConn As SqlConnection = Nothing
-        Dim LvTransaction As SqlTransaction = Nothing
-        Return ToolsFun.MsDbFun.GetDbTable(LvSql, Nothing, LvDbConn, LvTransaction)
+        Return ToolsFun.MsDbFun.GetDbTable(LvSql, Nothing, Nothing, Nothing)
     End Function
 
     ''' <summary>
@@ -734,8 +732,8 @@ Public Class FrmCarryOver
     Private Sub HideCBdgSelect2()
 
         Dim LvAcmWordNum As String = ""
-        Dim LvIsRallBack As Boolean = False
-        Dim LvRallBackIndex As Integer = -1
+        Dim LvIsRollBack As Boolean = False
+        Dim LvRollBackIndex As Integer = -1
         With Me.DataGrid2
             Dim intIndex As Integer
             For intIndex = 0 To .Items.Count - 1
@@ -743,22 +741,22 @@ Public Class FrmCarryOver
                     CType(.Items(intIndex).FindControl("CBdgSelect2"), CheckBox).Visible = False
 
                     If CDbl(.Items(intIndex).Cells(15).Text) > 0 Then
-                        LvIsRallBack = True
+                        LvIsRollBack = True
                     End If
-                    If LvIsRallBack Then
-                        CType(.Items(LvRallBackIndex).FindControl("CBdgSelect2"), CheckBox).Enabled = False
-                        LvIsRallBack = False
+                    If LvIsRollBack Then
+                        CType(.Items(LvRollBackIndex).FindControl("CBdgSelect2"), CheckBox).Enabled = False
+                        LvIsRollBack = False
                     End If
                 Else
                     CType(.Items(intIndex).FindControl("CBdgSelect2"), CheckBox).Visible = True
-                    LvRallBackIndex = intIndex
+                    LvRollBackIndex = intIndex
                     LvAcmWordNum = .Items(intIndex).Cells(4).Text
                     If CDbl(.Items(intIndex).Cells(15).Text) > 0 Then
-                        LvIsRallBack = True
+                        LvIsRollBack = True
                     End If
-                    If LvIsRallBack Then
-                        CType(.Items(LvRallBackIndex).FindControl("CBdgSelect2"), CheckBox).Enabled = False
-                        LvIsRallBack = False
+                    If LvIsRollBack Then
+                        CType(.Items(LvRollBackIndex).FindControl("CBdgSelect2"), CheckBox).Enabled = False
+                        LvIsRollBack = False
                     End If
                 End If
             Next

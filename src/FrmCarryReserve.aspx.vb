@@ -42,7 +42,7 @@ Public Class FrmCarryReserve
     ''' across postbacks. CheckSession runs before any of them are read.
     ''' </summary>
     Protected Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        CheckSession(Me, Session.Item("default_UserName"), 1)
+        CheckSession(Me, Session.Item("default_UserName"), DB.LSBAct.DAT.UserRoleType_1)
 
         ' With Option Strict Off, a missing session entry becomes 0 for these Integer fields.
         intDefYear = Session.Item("Default_Year")
@@ -114,8 +114,6 @@ Public Class FrmCarryReserve
                             Optional ByVal parPlanCode As String = Nothing, Optional ByVal parWorkDep As String = Nothing, _
                             Optional ByVal parOulCode As String = Nothing, Optional ByVal parAcmWordNum As String = Nothing) As DataTable
         Dim strSqlCmd As String
-        Dim DbCn As SqlConnection = Nothing
-        Dim DbTrans As SqlTransaction = Nothing
         Dim strPlanCode As String
 
         ' In Visual Basic, comparing a String with Nothing treats Nothing as "". Both an empty and
@@ -142,7 +140,7 @@ Public Class FrmCarryReserve
 
         strSqlCmd = GetReserveSql(parYear, parOulYear, strPlanCode, parWorkDep, strOulCode, parAcmWordNum)
 
-        Return GetDbTable(strSqlCmd, Nothing, DbCn, DbTrans, -1)
+        Return GetDbTable(strSqlCmd, Nothing, Nothing, Nothing, -1)
 
     End Function
     ''' <summary>
@@ -758,8 +756,6 @@ Public Class FrmCarryReserve
     ''' </summary>
     Private Function GetPayNo(ByVal parAcmYear As Integer, ByVal parAcmNo As Integer, ByVal parPayYear As Integer) As String
         Dim strSqlCmd As String
-        Dim DbCn As SqlConnection = Nothing
-        Dim DbTrans As SqlTransaction = Nothing
 
         strSqlCmd = "SELECT ISNULL(MAX(acpPayNo),0)" & _
                     " FROM actPay " & _
@@ -767,7 +763,7 @@ Public Class FrmCarryReserve
                     " And acmNo= " & parAcmNo & _
                     " And acpPayYear= " & parPayYear & " "
 
-        Return GetDbVal(strSqlCmd, Nothing, DbCn, DbTrans, -1) + 1
+        Return GetDbVal(strSqlCmd, Nothing, Nothing, Nothing, -1) + 1
     End Function
 
     Private Sub DataGrid1_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles DataGrid1.SelectedIndexChanged

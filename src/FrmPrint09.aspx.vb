@@ -18,7 +18,7 @@ Public Class FrmPrint09
 #Region "Init Event"
     Protected Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
         '檢查使用者權限
-        BasicData.CheckSession(Me, Session("Default_UserName"), 1)
+        BasicData.CheckSession(Me, Session("Default_UserName"), UserRoleType_1)
         intDefYear = Session("Default_Year")
         intDefMonth = Session("Default_Month")
         '設定年度

@@ -16,8 +16,7 @@ Public Class ReportsClass
     ''' </summary>
     Public Shared Function GetSysOrgName() As String
         Dim Sql As String = " SELECT  Top 1  sysOrgName From basBaseData "
-        Dim MyCn As SqlConnection = Nothing, MyTrans As SqlTransaction = Nothing
-        Return ToolsFun.MsDbFun.GetDbVal(Sql, Nothing, MyCn, MyTrans)
+        Return ToolsFun.MsDbFun.GetDbVal(Sql, Nothing, Nothing, Nothing)
     End Function
 
     ''' <summary>
@@ -192,7 +191,7 @@ Public Class ReportsClass
 
             ' The returned text is placed after FROM and aliased MyDS, so it has to be a table
             ' name or a parenthesised query.
-            Dim DSpTab As String = CreatePayDetailTmpDT(parEDate, Nothing, 5, ToolsFun.StrFun.atoi(parAcmYear), True, True, True, True, True, "##_TA", parCn, False, Nothing)
+            Dim DSpTab As String = CreatePayDetailTmpDT(parEDate, Nothing, 5, parAcmYear, True, True, True, True, True, "##_TA", parCn, False, Nothing)
 
             ' Rows at the all-outlay-years level get 0. Other rows show the outlay year, falling
             ' back to acmYear when that is NULL. ShowRpt09 prints this as the row's year.
