@@ -1,4 +1,4 @@
-' FrmCarryFun's jobs, as a user runs them on documents put in the database.
+' FrmCarryFun's list, save, carry and undo, as a user works them on documents put in the database.
 Imports System.Data
 Imports Xunit
 

@@ -1,4 +1,4 @@
-' FrmCarryOver's and FrmCarryReserve's jobs, on the documents CarryFunTests puts in the database.
+' FrmCarryOver's and FrmCarryReserve's list, carry, undo and save, on the documents CarryFunTests puts in the database.
 Imports System.Data
 Imports Xunit
 
