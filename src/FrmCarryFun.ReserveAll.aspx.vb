@@ -348,8 +348,6 @@ Partial Public Class FrmCarryFun
 
             ' A failing query throws to the caller; the connection is closed either way.
             Return DBSQLTool.GetDBTable(sbSql.ToString, Nothing, dbCn)
-        Catch ex As Exception
-            Throw
         Finally
             ' Closing ends the session that owns both temp tables; they are not dropped
             ' explicitly.
